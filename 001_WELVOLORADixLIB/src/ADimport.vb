@@ -278,7 +278,7 @@ Public Class ADImport
             If oXmlNode.HasChildNodes Then
                 For Each objClassDef As Xml.XmlNode In oXmlNode
                     If objClassDef.Attributes.Count > 0 Then
-                        curClass = objClassDef.Attributes.Item("name").Value.ToUpper()
+                        curClass = objClassDef.Attributes("name").Value.ToUpper()
                         ' Definitions without child elements are left out of the table.
                         If objClassDef.HasChildNodes Then
                             For Each singleDef As Xml.XmlNode In objClassDef
