@@ -163,7 +163,7 @@ Public Module ADix
                 Return lngValue.ToString()
             Case ActiveDirectory.ActiveDirectorySyntax.OctetString
                 If IsInAttribList(objADixExportSettings.ConvGUID2StrAttrib, attribute) Then
-                    Return New Guid(CType(value, Byte())).ToString()
+                    Return CTypeObjectGUID2String(value)
                 ElseIf IsInAttribList(objADixExportSettings.ConvOctetStr2StrAttrib, attribute) Then
                     Return BitConverter.ToString(CType(value, Byte())).Replace("-", "")
                 End If
