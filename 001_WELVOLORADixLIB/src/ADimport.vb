@@ -281,6 +281,7 @@ Public Class ADImport
                         curClass = objClassDef.Attributes("name").Value.ToUpper()
                         ' Definitions without child elements are left out of the table.
                         If objClassDef.HasChildNodes Then
+                            curMandatoryAttributes = ""
                             For Each singleDef As Xml.XmlNode In objClassDef
                                 If singleDef.Name.ToString.ToUpper() = "MANDATORYATTRIBUTES" Then _
                                   curMandatoryAttributes = singleDef.InnerText
@@ -412,12 +413,10 @@ Public Class ADImport
                 updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transId.ToString() & "," & sqnId & ",""" & Regex.Replace(attribPath, """", "") & """,Error,""The number of items in the header is not equal to the number of items in the datarow. Object will be skipped."",,,"))
                 curImportOpState = "Error"
                 hadPreviousError = True
-            End If
 
-
-            ' A file with an ADIXDEL column treats every row as a deletion. The path is not
-            ' required, but the key value must be set and the mode must be DELOBJ or DELTREE.
-            If curADixImportOp.HPos_DelAttrib > -1 Then
+                ' A file with an ADIXDEL column treats every row as a deletion. The path is not
+                ' required, but the key value must be set and the mode must be DELOBJ or DELTREE.
+            ElseIf curADixImportOp.HPos_DelAttrib > -1 Then
 
                 If attributeList.Item(curADixImportOp.HPos_UpdKeyAttrib) = "" Then 'DATAROW DOES NOT CONTAIN THE UPDATE KEY ATTRIBUTE VALUE
                     attribPath = "Unknown object"
@@ -818,7 +817,7 @@ Public Class ADImport
                         rootDsEntry.RefreshCache(New String() {"objectGUID"})
                         Using adixImportSearcher As New DirectorySearcher(rootDsEntry)
                             adixImportSearcher.CacheResults = False
-                            adixImportSearcher.Filter = "(" & updKeyAttrib & "=" & updKeyAttribValue & ")"
+                            adixImportSearcher.Filter = "(" & updKeyAttrib & "=" & EscapeLdapFilterValue(updKeyAttribValue) & ")"
                             adixImportSearcher.SearchScope = SearchScope.Subtree
                             ' Setting a page size turns on paged searching, so result sets above
                             ' the server's size limit are still counted in full.
@@ -850,6 +849,7 @@ Public Class ADImport
                             adixImportOpMode = """Could not update object, because multiple objects to update were found (" & updKeyAttrib & "=" & updKeyAttribValue & "). Object will be skipped."""
 
                     End Select
+                    curSearchResultCollection.Dispose()
 
             End Select
 
@@ -925,7 +925,7 @@ Public Class ADImport
 
                         Using adixImportSearcher As New DirectorySearcher(rootDsEntry)
                             adixImportSearcher.CacheResults = False
-                            adixImportSearcher.Filter = "(" & updKeyAttrib & "=" & updKeyAttribValue & ")"
+                            adixImportSearcher.Filter = "(" & updKeyAttrib & "=" & EscapeLdapFilterValue(updKeyAttribValue) & ")"
                             adixImportSearcher.SearchScope = SearchScope.Subtree
                             adixImportSearcher.PageSize = 1000
                             adixImportSearcher.ReferralChasing = ReferralChasingOption.None
@@ -949,6 +949,7 @@ Public Class ADImport
                             adixImportOpMode = """Could not delete object, because multiple objects to delete where found (" & updKeyAttrib & "=" & updKeyAttribValue & "). Object will be skipped."""
 
                     End Select
+                    curSearchResultCollection.Dispose()
 
             End Select
 
@@ -2177,8 +2178,8 @@ Public Class ADImport
 
                 Else
 
-                    For Each curMemberOf As String In curDirectoryEntry.Properties("memberOf").Value
-                        If Not (curDirectoryEntry.Properties("memberOf").Value.ToString().ToUpper = primaryGroupDN.ToUpper) Then
+                    For Each curMemberOf As String In curDirectoryEntry.Properties("memberOf")
+                        If Not (curMemberOf.ToUpper = primaryGroupDN.ToUpper) Then
                             Using updDirectoryEntry As New DirectoryEntry()
                                 updDirectoryEntry.Path = "LDAP://" & curMemberOf
                                 updDirectoryEntry.RefreshCache(New String() {"member"})
@@ -2263,8 +2264,9 @@ Public Class ADImport
     End Function
 
     ''' <summary>
-    ''' Converts a GUID given as text into the 16 bytes stored in the directory. On any failure,
-    ''' including Nothing or too few digits, a one-byte array is returned instead.
+    ''' Converts a GUID given as text into the 16 bytes stored in the directory. Any failure,
+    ''' including Nothing or too few digits, throws a FormatException, which UpdateObject logs as
+    ''' an error of the attribute.
     ''' </summary>
     Public Shared Function GetGUIDfromString(ByVal stringGUID As String) As Byte()
 
@@ -2297,7 +2299,7 @@ Public Class ADImport
                 Do
                     ' Reads exactly 32 hex digits, and any beyond are ignored. With 30 or fewer
                     ' digits Mid eventually returns an empty string, Convert.ToByte throws, and
-                    ' the Catch returns the one-byte array. With 31 digits the last byte comes
+                    ' the Catch throws the FormatException. With 31 digits the last byte comes
                     ' from a single digit.
                     curByteArr(i) = Convert.ToByte(Mid(stringGUID, j, 2), 16)
                     i += 1
@@ -2306,9 +2308,9 @@ Public Class ADImport
             End If
 
         Catch ex As Exception
-            ReDim curByteArr(0)
+            Throw New FormatException("The value is not a valid GUID.")
         Finally
-            ' return result - either the decoded array or a null byte to mark a corrupted value
+            ' return result - the decoded array
             GetGUIDfromString = curByteArr
         End Try
 
@@ -2317,11 +2319,12 @@ Public Class ADImport
     ''' <summary>
     ''' Converts hex text into bytes in the given order after removing 0X/0x prefixes, backslashes
     ''' and spaces; e.g. '0x1A 0x2B' gives {&amp;H1A, &amp;H2B}. An odd number of digits or a
-    ''' non-hex character gives a single zero byte.
+    ''' non-hex character throws a FormatException, which UpdateObject logs as an error of the
+    ''' attribute.
     ''' </summary>
     Public Shared Function GetOctetStringfromString(ByVal str As String) As Byte()
 
-        Dim retByteArr(0) As Byte, n As Integer, i As Byte = 0
+        Dim retByteArr(0) As Byte, n As Integer, i As Integer = 0
 
         Try
 
@@ -2339,18 +2342,17 @@ Public Class ADImport
 
                 For n = 1 To str.Length Step 2
                     retByteArr(i) = Convert.ToByte(Mid(str, n, 2), 16)
-                    ' i is a Byte. After the 256th byte the increment overflows, which throws
-                    ' under VB's default overflow checking and ends in the one-byte result, so at
-                    ' most 255 bytes convert.
                     i += 1
                 Next
+            Else
+                Throw New FormatException()
             End If
 
 
         Catch ex As Exception
-            ReDim retByteArr(0)
+            Throw New FormatException("The value is not a valid octet string.")
         Finally
-            ' in both cases, just return
+            ' return the decoded array
             GetOctetStringfromString = retByteArr
         End Try
 

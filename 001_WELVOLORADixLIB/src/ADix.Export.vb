@@ -551,8 +551,8 @@ Public Class ADExport
                             End Try
                         End If
                     Next
-                    ' Mask carriage returns within the exported data
-                    sbExpData.Replace(vbCr, "\CRLF\")
+                    ' Mask line breaks (CRLF, CR or LF) within the exported data
+                    sbExpData.Replace(vbCrLf, "\CRLF\").Replace(vbCr, "\CRLF\").Replace(vbLf, "\CRLF\")
                 End If
             End Using
 
@@ -744,8 +744,8 @@ Public Class ADExport
                         End Try
                     End If
                 Next
-                ' Mask carriage returns within the exported data
-                sbExpData.Replace(vbCr, "\CRLF\")
+                ' Mask line breaks (CRLF, CR or LF) within the exported data
+                sbExpData.Replace(vbCrLf, "\CRLF\").Replace(vbCr, "\CRLF\").Replace(vbLf, "\CRLF\")
             End If
 
             ' Remove trailing delimiter...
@@ -806,13 +806,13 @@ Public Class ADExport
                         Exit For
                     End If
                 Next
-                ' Multiple values are joined with the global ExpMValDel setting, while the group
-                ' and photo functions use the job's ExpMValDel. Removing the trailing delimiter
+                ' Multiple values are joined with the job's ExpMValDel, as in the group and
+                ' photo functions. Removing the trailing delimiter
                 ' assumes it is one character. Example with ";": values a, b and c give "a;b;c".
                 If DE.Properties(Attribute).Count > 1 Then
                     ' Add seperator to attribute values
                     For intAttValNo As Integer = 0 To DE.Properties(Attribute).Count - 1
-                        strAttributeValues.Append(CTypeADSType2String(DE.Properties(Attribute).Item(intAttValNo), LDAPSyntax, Attribute, DE) + objADixExportSettings.ExpMValDel)
+                        strAttributeValues.Append(CTypeADSType2String(DE.Properties(Attribute).Item(intAttValNo), LDAPSyntax, Attribute, DE) + curADixExportJobDef.ExpMValDel)
                     Next
                     ' Remove last multivalue delimiter from attribute values
                     strAttributeValues.Remove(strAttributeValues.Length - 1, 1)
@@ -854,9 +854,11 @@ Public Class ADExport
                     ' Add seperator to attribute values
                     For intAttValNo As Integer = 0 To SR.Properties(Attribute).Count - 1
                         ' For a multi-valued result, SR.GetDirectoryEntry is called once per
-                        ' value. A single value passes Nothing as the entry to
-                        ' CTypeADSType2String.
-                        strAttributeValues.Append(CTypeADSType2String(SR.Properties(Attribute).Item(intAttValNo), LDAPSyntax, Attribute, SR.GetDirectoryEntry) + objADixExportSettings.ExpMValDel)
+                        ' value and disposed after it. A single value passes Nothing as the entry
+                        ' to CTypeADSType2String.
+                        Using DE As DirectoryServices.DirectoryEntry = SR.GetDirectoryEntry
+                            strAttributeValues.Append(CTypeADSType2String(SR.Properties(Attribute).Item(intAttValNo), LDAPSyntax, Attribute, DE) + curADixExportJobDef.ExpMValDel)
+                        End Using
                     Next
                     ' Remove last multivalue delimiter from attribute values
                     strAttributeValues.Remove(strAttributeValues.Length - 1, 1)
@@ -1024,22 +1026,11 @@ Public Class ADExport
     Public Shared Function GetParentPath2(path As String) As String
         ' Declare variables
         Dim strBufParentPath As String = ""
-        Dim curADParentNames As Array
-        ' Byte counter: a path with more than 255 "CN=" parts overflows the conversion and the
-        ' method returns an empty string. Split is case-sensitive here, so a lower-case "cn=" is
-        ' not a cut point.
-        Dim curADparentsCounter As Byte
 
         Try
-            ' Extract parent names from objectDN
-            curADParentNames = Split(path, "CN=")
-            ' Whatever comes before the first "CN=", such as the provider and server prefix, is
-            ' kept unchanged.
-            strBufParentPath = CStr(curADParentNames(0))
-            ' Start at the second position as the first one is the user object's distinguished name
-            For curADparentsCounter = 2 To CType(curADParentNames.GetUpperBound(0), Byte)
-                strBufParentPath = strBufParentPath & "CN=" & curADParentNames(curADparentsCounter)
-            Next
+            ' The object's own RDN (CN=, OU= or any other) is cut at its first unescaped comma; a
+            ' server named in the path stays in front of the parent.
+            strBufParentPath = "LDAP://" & GetRDNFromDN(path)(1)
             Return strBufParentPath
         Catch ex As Exception
             ' Write error message to variable for return...

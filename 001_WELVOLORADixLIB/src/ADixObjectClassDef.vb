@@ -12,18 +12,19 @@ Public Class ADixObjectClassDef
 
 
 	''' <summary>
-	''' The setter copies Value's elements into the existing list, so assigning this object's own
-	''' list back leaves it empty.
+	''' The setter copies Value's elements into the existing list. They are copied before the
+	''' list is cleared, so assigning this object's own list back keeps its elements.
 	''' </summary>
 	Public Property Sibling() As System.Collections.ArrayList
 		Get
 			Return _Sibling
 		End Get
 		Set(ByVal Value As System.Collections.ArrayList)
+			Dim alValue As New ArrayList(Value)
 			If Sibling.Count > 0 Then
 				Sibling.Clear()
 			End If
-			_Sibling.AddRange(Value)
+			_Sibling.AddRange(alValue)
 		End Set
 	End Property
 

@@ -89,10 +89,13 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub GetParentPath2DropsTheFirstCNPart()
+    Public Sub GetParentPath2DropsTheFirstRDN()
         ' ExportData2 takes it for deleted objects, which live in a CN container.
         Assert.Equal("LDAP://CN=Deleted Objects,DC=adix,DC=test", ADExport.GetParentPath2("LDAP://CN=Ann\0ADEL:1234,CN=Deleted Objects,DC=adix,DC=test"))
         Assert.Equal("LDAP://dc1/CN=Users,DC=adix,DC=test", ADExport.GetParentPath2("LDAP://dc1/CN=Ann,CN=Users,DC=adix,DC=test"))
+        ' A deleted organizational unit, and an object whose parent is one.
+        Assert.Equal("LDAP://CN=Deleted Objects,DC=adix,DC=test", ADExport.GetParentPath2("LDAP://OU=Staff\0ADEL:5678,CN=Deleted Objects,DC=adix,DC=test"))
+        Assert.Equal("LDAP://OU=Staff,DC=adix,DC=test", ADExport.GetParentPath2("LDAP://CN=Ann,OU=Staff,DC=adix,DC=test"))
     End Sub
 
     <Fact>

@@ -153,13 +153,16 @@ Public Class ImportTests
         Assert.Equal(bytes, ADImport.GetGUIDfromString("{00112233-4455-6677-8899-AABBCCDDEEFF}"))
         Assert.Equal(bytes, ADImport.GetGUIDfromString("0x33 0x22 0x11 0x00 0x55 0x44 0x77 0x66 0x88 0x99 0xAA 0xBB 0xCC 0xDD 0xEE 0xFF"))
         Assert.Equal(bytes, ADImport.GetGUIDfromString("\33\22\11\00\55\44\77\66\88\99\AA\BB\CC\DD\EE\FF"))
-        Assert.Equal(New Byte() {0}, ADImport.GetGUIDfromString("3322110055"))
-        Assert.Equal(New Byte() {0}, ADImport.GetGUIDfromString("not-a-guid"))
+        ' Malformed text throws, so UpdateObject logs an error instead of writing a one-byte value.
+        Assert.Throws(Of FormatException)(Function() ADImport.GetGUIDfromString("3322110055"))
+        Assert.Throws(Of FormatException)(Function() ADImport.GetGUIDfromString("not-a-guid"))
 
         Assert.Equal(New Byte() {&H1A, &H2B}, ADImport.GetOctetStringfromString("0x1A 0x2B"))
         Assert.Equal(New Byte() {&H1A, &H2B}, ADImport.GetOctetStringfromString("\1a\2b"))
-        Assert.Equal(New Byte() {0}, ADImport.GetOctetStringfromString("1A2"))
-        Assert.Equal(New Byte() {0}, ADImport.GetOctetStringfromString("1G"))
+        ' A certificate is longer than 255 bytes.
+        Assert.Equal(Enumerable.Repeat(CByte(&HAB), 1000).ToArray(), ADImport.GetOctetStringfromString(String.Concat(Enumerable.Repeat("AB", 1000))))
+        Assert.Throws(Of FormatException)(Function() ADImport.GetOctetStringfromString("1A2"))
+        Assert.Throws(Of FormatException)(Function() ADImport.GetOctetStringfromString("1G"))
     End Sub
 
 End Class
