@@ -792,12 +792,13 @@ Module ADixCMD
 
             Try
                 ' Reading the first ADix Reg Entry (ADixCfgFile) - if this value does not exist -> first time ADixCMD is executed for the current user
-                Dim keys As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\WELVOLOR\ADix3\General")
-                If keys.GetValue("ADixCfgFile") Is Nothing Then
-                    isADixFirstStart = True
-                Else
-                    isADixFirstStart = False
-                End If
+                Using keys As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\WELVOLOR\ADix3\General")
+                    If keys.GetValue("ADixCfgFile") Is Nothing Then
+                        isADixFirstStart = True
+                    Else
+                        isADixFirstStart = False
+                    End If
+                End Using
 
             Catch ex As Exception
                 isADixFirstStart = True
@@ -831,20 +832,24 @@ Module ADixCMD
                         ' controller, and its parent server object carries dNSHostName.
                         dsrConfigNamingContext.Filter = "(objectClass=nTDSDSA)"
                         dsrConfigNamingContext.SearchScope = SearchScope.Subtree
-                        Dim srcDCList As SearchResultCollection = dsrConfigNamingContext.FindAll
-                        ' With no results, the array is sized -1, which gives an empty array.
-                        Dim arrDNSHostNames(srcDCList.Count - 1) As String
+                        Using srcDCList As SearchResultCollection = dsrConfigNamingContext.FindAll
+                            ' With no results, the array is sized -1, which gives an empty array.
+                            Dim arrDNSHostNames(srcDCList.Count - 1) As String
 
-                        For Each Tmp As SearchResult In srcDCList
-                            drResult = Tmp.GetDirectoryEntry.Parent
-                            ' Loads only dNSHostName into the property cache before reading it.
-                            drResult.RefreshCache(New String() {"dNSHostName"})
-                            arrDNSHostNames(intDNSHostNamesCounter) = drResult.Properties("dNSHostName").Value
-                            intDNSHostNamesCounter += 1
-                        Next
+                            For Each Tmp As SearchResult In srcDCList
+                                Using drEntry As DirectoryEntry = Tmp.GetDirectoryEntry
+                                    drResult = drEntry.Parent
+                                End Using
+                                ' Loads only dNSHostName into the property cache before reading it.
+                                drResult.RefreshCache(New String() {"dNSHostName"})
+                                arrDNSHostNames(intDNSHostNamesCounter) = drResult.Properties("dNSHostName").Value
+                                drResult.Dispose()
+                                intDNSHostNamesCounter += 1
+                            Next
 
-                        ADix.objADixPublic.DCdNSHostNames = arrDNSHostNames
-                        boolReturn = True
+                            ADix.objADixPublic.DCdNSHostNames = arrDNSHostNames
+                            boolReturn = True
+                        End Using
 
                     End Using
                 End Using
@@ -1056,6 +1061,12 @@ Module ADixCMD
                     AddADExportStats("OK", Nothing)
                     EndADExport("OK", Nothing)
                     FinalizeExpLogFile()
+                    Console.ForegroundColor = _ConsoleOutputColor
+                    If Not _Verbose Then Console.WriteLine("")
+                    Console.WriteLine("AD Export successfully executed. View the log file for more details.")
+                    _EventLogMessage.AppendLine("AD Export successfully executed. View the log file for more details.")
+                    ADix.WriteToEventLog(_EventLogMessage.ToString, "ADix3", EventLogEntryType.Information, "Application", "1040")
+                    _ErrorLevel = 40
                     Exit Sub
                 End If
 
@@ -1612,6 +1623,7 @@ Module ADixCMD
                 _isGetImportDataError = True
                 AddADImportStats("ERROR", ex)
                 EndADImport("ERROR", ex)
+                FinalizeImpLogFile()
                 Console.ForegroundColor = _ConsoleErrorColor
                 Console.WriteLine(_ADixImportOp.EndReason)
                 _EventLogMessage.AppendLine("  " & _ADixImportOp.EndReason)
@@ -1645,6 +1657,7 @@ Module ADixCMD
             Catch ex As Exception
                 AddADImportStats("ERROR", ex)
                 EndADImport("ERROR", ex)
+                FinalizeImpLogFile()
                 Console.ForegroundColor = _ConsoleErrorColor
                 Console.WriteLine(_ADixImportOp.EndReason)
                 _EventLogMessage.AppendLine(_ADixImportOp.EndReason)
@@ -1669,6 +1682,7 @@ Module ADixCMD
             Catch ex As Exception
                 AddADImportStats("ERROR", ex)
                 EndADImport("ERROR", ex)
+                FinalizeImpLogFile()
                 Console.ForegroundColor = _ConsoleErrorColor
                 Console.WriteLine(_ADixImportOp.EndReason)
                 _EventLogMessage.AppendLine(_ADixImportOp.EndReason)
@@ -1695,6 +1709,12 @@ Module ADixCMD
                     AddADImportStats("OK", Nothing)
                     EndADImport("OK", Nothing)
                     FinalizeImpLogFile()
+                    Console.ForegroundColor = _ConsoleOutputColor
+                    If Not _Verbose Then Console.WriteLine("")
+                    Console.WriteLine("AD Import successfully executed. View the log file for more details.")
+                    _EventLogMessage.AppendLine("AD Import successfully executed. View the log file for more details.")
+                    ADix.WriteToEventLog(_EventLogMessage.ToString, "ADix3", EventLogEntryType.Information, "Application", "1050")
+                    _ErrorLevel = 50
                     Exit Sub
                 End If
 
@@ -1926,6 +1946,7 @@ Module ADixCMD
                                             _EventLogMessage.AppendLine("AD Import canceled by user interaction.")
                                             ADix.WriteToEventLog(_EventLogMessage.ToString, "ADix3", EventLogEntryType.Warning, "Application", "1051")
                                             _ErrorLevel = 51
+                                            Exit For
 
                                         End If
 
