@@ -119,7 +119,7 @@ Public Class ADExport
                             ' entries that are never read.
                             curADixExportJobDef.AttributeSyntax.Add(strBufAttrib + ";" + CStr(ADAttribute.Syntax))
                         Catch BufError
-                            ' Default to Syntax ADS_TYPE_UNKNOWN as fallback
+                            ' Default to syntax DirectoryString (3), read as plain text, as fallback
                             curADixExportJobDef.AttributeSyntax.Add(strBufAttrib + ";" + "3")
                         End Try
                     End If
@@ -231,21 +231,6 @@ Public Class ADExport
         intSeqNo = 0
         Dim bufADObjAttVal, bufADObjAttVal2 As String
         Dim strBufEvalAttribute, strBufAttValue As String
-        Dim BufIADsTSUserEx_AllowLogon As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_BrokenConnectionAction As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_ConnectClientDrivesAtLogon As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_ConnectClientPrintersAtLogon As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_DefaultToMainPrinter As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_EnableRemoteControl As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_MaxConnectionTime As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_MaxDisconnectionTime As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_MaxIdleTime As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_ReconnectionAction As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_TerminalServicesHomeDirectory As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_TerminalServicesHomeDrive As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_TerminalServicesInitialProgram As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_TerminalServicesProfilePath As TSUSEREXLib.ADsTSUserEx
-        Dim BufIADsTSUserEx_TerminalServicesWorkDirectory As TSUSEREXLib.ADsTSUserEx
         arrOutput = {"", "", ""}
 
         Try
@@ -453,50 +438,35 @@ Public Class ADExport
                                                 ' Numeric settings are turned into text by
                                                 ' assignment, so a value of 0 becomes "0". That is
                                                 ' not empty and is logged as OK.
-                                                BufIADsTSUserEx_AllowLogon = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_AllowLogon, TSUSEREXLib.IADsTSUserEx).AllowLogon
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).AllowLogon
                                             Case "BROKENCONNECTIONACTION"
-                                                BufIADsTSUserEx_BrokenConnectionAction = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_BrokenConnectionAction, TSUSEREXLib.IADsTSUserEx).BrokenConnectionAction
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).BrokenConnectionAction
                                             Case "CONNECTCLIENTDRIVESATLOGON"
-                                                BufIADsTSUserEx_ConnectClientDrivesAtLogon = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_ConnectClientDrivesAtLogon, TSUSEREXLib.IADsTSUserEx).ConnectClientDrivesAtLogon
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).ConnectClientDrivesAtLogon
                                             Case "CONNECTCLIENTPRINTERSATLOGON"
-                                                BufIADsTSUserEx_ConnectClientPrintersAtLogon = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_ConnectClientPrintersAtLogon, TSUSEREXLib.IADsTSUserEx).ConnectClientPrintersAtLogon
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).ConnectClientPrintersAtLogon
                                             Case "DEFAULTTOMAINPRINTER"
-                                                BufIADsTSUserEx_DefaultToMainPrinter = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_DefaultToMainPrinter, TSUSEREXLib.IADsTSUserEx).DefaultToMainPrinter
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).DefaultToMainPrinter
                                             Case "ENABLEREMOTECONTROL"
-                                                BufIADsTSUserEx_EnableRemoteControl = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_EnableRemoteControl, TSUSEREXLib.IADsTSUserEx).EnableRemoteControl
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).EnableRemoteControl
                                             Case "MAXCONNECTIONTIME"
-                                                BufIADsTSUserEx_MaxConnectionTime = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_MaxConnectionTime, TSUSEREXLib.IADsTSUserEx).MaxConnectionTime
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).MaxConnectionTime
                                             Case "MAXDISCONNECTIONTIME"
-                                                BufIADsTSUserEx_MaxDisconnectionTime = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_MaxDisconnectionTime, TSUSEREXLib.IADsTSUserEx).MaxDisconnectionTime
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).MaxDisconnectionTime
                                             Case "MAXIDLETIME"
-                                                BufIADsTSUserEx_MaxIdleTime = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_MaxIdleTime, TSUSEREXLib.IADsTSUserEx).MaxIdleTime
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).MaxIdleTime
                                             Case "RECONNECTIONACTION"
-                                                BufIADsTSUserEx_ReconnectionAction = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_ReconnectionAction, TSUSEREXLib.IADsTSUserEx).ReconnectionAction
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).ReconnectionAction
                                             Case "TERMINALSERVICESHOMEDIRECTORY"
-                                                BufIADsTSUserEx_TerminalServicesHomeDirectory = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_TerminalServicesHomeDirectory, TSUSEREXLib.IADsTSUserEx).TerminalServicesHomeDirectory
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).TerminalServicesHomeDirectory
                                             Case "TERMINALSERVICESHOMEDRIVE"
-                                                BufIADsTSUserEx_TerminalServicesHomeDrive = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_TerminalServicesHomeDrive, TSUSEREXLib.IADsTSUserEx).TerminalServicesHomeDrive
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).TerminalServicesHomeDrive
                                             Case "TERMINALSERVICESINITIALPROGRAM"
-                                                BufIADsTSUserEx_TerminalServicesInitialProgram = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_TerminalServicesInitialProgram, TSUSEREXLib.IADsTSUserEx).TerminalServicesInitialProgram
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).TerminalServicesInitialProgram
                                             Case "TERMINALSERVICESPROFILEPATH"
-                                                BufIADsTSUserEx_TerminalServicesProfilePath = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_TerminalServicesProfilePath, TSUSEREXLib.IADsTSUserEx).TerminalServicesProfilePath
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).TerminalServicesProfilePath
                                             Case "TERMINALSERVICESWORKDIRECTORY"
-                                                BufIADsTSUserEx_TerminalServicesWorkDirectory = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx)
-                                                strBufAttValue = CType(BufIADsTSUserEx_TerminalServicesWorkDirectory, TSUSEREXLib.IADsTSUserEx).TerminalServicesWorkDirectory
+                                                strBufAttValue = CType(ADObject.NativeObject, TSUSEREXLib.ADsTSUserEx).TerminalServicesWorkDirectory
                                             ' The ADix-prefixed names load the real photo
                                             ' attribute by name and save its bytes as JPEG files.
                                             ' The column holds the file path or paths, not the
@@ -594,7 +564,7 @@ Public Class ADExport
             ' possibly ending in a delimiter. Callers must check the status element before using
             ' the row.
             arrOutput(1) = sbExpData.ToString
-            arrOutput(2) = strExpStatus.ToString
+            arrOutput(2) = strExpStatus
 
             ' Return status and data to the calling routine
             ExportData = arrOutput
@@ -656,7 +626,7 @@ Public Class ADExport
                 ' Increment sequence counter
                 intSeqNo += 1
                 ' Fetch object data
-                sbExpData.Append(curADixExportJobDef.ExpTextQual + CStr(SR.Path) + curADixExportJobDef.ExpTextQual + curADixExportJobDef.ExpDel)
+                sbExpData.Append(curADixExportJobDef.ExpTextQual + SR.Path + curADixExportJobDef.ExpTextQual + curADixExportJobDef.ExpDel)
                 ' Add progress information to ADix log file...
                 sbExpLog.AppendLine(DateTime.Now.ToShortDateString + " " + DateTime.Now.ToLongTimeString + "," + guidTransaction.ToString + "," + intSeqNo.ToString + ",,,,path,OK,""Attribute successfully exported.""")
             End If
@@ -778,7 +748,7 @@ Public Class ADExport
             ' Compose function's return array...
             arrOutput(0) = sbExpLog.ToString
             arrOutput(1) = sbExpData.ToString
-            arrOutput(2) = strExpStatus.ToString
+            arrOutput(2) = strExpStatus
 
             ' Return status and data to the calling routine
             ExportData2 = arrOutput
@@ -792,9 +762,9 @@ Public Class ADExport
     '
     Public Shared Function GetAttributeValue(Attribute As String, DE As DirectoryServices.DirectoryEntry, curADixExportJobDef As ADixExportJobDef) As String
         Dim strAttributeValues As New StringBuilder
-        ' 3 is the same fallback syntax CreateExportFile stores for unknown names. It is used here
-        ' when the attribute has no entry in AttributeSyntax at all.
-        Dim LDAPSyntax As Byte = 3
+        ' DirectoryString is the same fallback syntax (3) CreateExportFile stores for unknown names.
+        ' It is used here when the attribute has no entry in AttributeSyntax at all.
+        Dim LDAPSyntax As Byte = ActiveDirectory.ActiveDirectorySyntax.DirectoryString
         Try
             ' Fetch requested attribute value, if it exists
             If DE.Properties(Attribute).Value IsNot Nothing Then
@@ -840,7 +810,7 @@ Public Class ADExport
     '
     Public Shared Function GetAttributeValue2(Attribute As String, SR As DirectoryServices.SearchResult, curADixExportJobDef As ADixExportJobDef) As String
         Dim strAttributeValues As New StringBuilder
-        Dim LDAPSyntax As Byte = 3
+        Dim LDAPSyntax As Byte = ActiveDirectory.ActiveDirectorySyntax.DirectoryString
         Try
             ' Fetch requested attribute value, if it exists
             If SR.Properties.Contains(Attribute) Then
@@ -940,7 +910,7 @@ Public Class ADExport
                             ' Item(0) throws when the controller holds no lastLogon value for the
                             ' object. The Catch below then skips that controller, the same as an
                             ' unreachable one.
-                            curLogonTime = CTypeADSType2String(ADObject.Properties("lastLogon").Item(0), 7, "lastDomainLogon", ADObject)
+                            curLogonTime = CTypeADSType2String(ADObject.Properties("lastLogon").Item(0), ActiveDirectory.ActiveDirectorySyntax.Int64, "lastDomainLogon", ADObject)
                         End Using
 
                         ' Find latest logon date
@@ -1047,8 +1017,8 @@ Public Class ADExport
         ' Analyze DACL of object for special ACEs
         Dim ADAttributeACE As ActiveDs.IADsAccessControlEntry
         ' Reports "$True" only when the object's DACL holds an entry for the object type GUID
-        ' below with AceType 6 for both the AccEVERYONE and the AccSELF trustee. Either trustee
-        ' alone gives "$False".
+        ' below with AceType AccessDeniedObject (6) for both the AccEVERYONE and the AccSELF
+        ' trustee. Either trustee alone gives "$False".
         Dim ADAttributeACL As ActiveDs.IADsAccessControlList
         Dim Everyone As Boolean = False
         Dim Self As Boolean = False
@@ -1065,10 +1035,10 @@ Public Class ADExport
                 If UCase(ADAttributeACE.ObjectType) = UCase("{ab721a53-1e2f-11d0-9819-00aa0040529b}") Then
                     ' Trustee names are compared as exact strings, so AccEVERYONE and AccSELF must
                     ' hold them in the form the DACL reports.
-                    If ADAttributeACE.Trustee = objADixPublic.AccEVERYONE And ADAttributeACE.AceType = 6 Then
+                    If ADAttributeACE.Trustee = objADixPublic.AccEVERYONE And ADAttributeACE.AceType = System.Security.AccessControl.AceType.AccessDeniedObject Then
                         Everyone = True
                     End If
-                    If ADAttributeACE.Trustee = objADixPublic.AccSELF And ADAttributeACE.AceType = 6 Then
+                    If ADAttributeACE.Trustee = objADixPublic.AccSELF And ADAttributeACE.AceType = System.Security.AccessControl.AceType.AccessDeniedObject Then
                         Self = True
                     End If
                 End If
@@ -1274,13 +1244,13 @@ Public Class ADExport
                     ' u1_thumbnailPhoto1.jpg.
                     For photoCounter = 0 To (DE.Properties(Attribute).Count - 1)
                         ' Set STATIC part of export file...
-                        If File.Exists(Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + CStr(photoNameMod) + "_" + Attribute + CStr(photoCounter) + ".jpg") Then
+                        If File.Exists(Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + photoNameMod + "_" + Attribute + CStr(photoCounter) + ".jpg") Then
                             ' When that name is already taken, the object's GUID is inserted, as
                             ' in u1_<guid>_thumbnailPhoto0.jpg. This second name is not checked,
                             ' and Save replaces a file already there.
-                            ImagePathFile_cur = Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + CStr(photoNameMod) + "_" + CStr(DE.Guid.ToString) + "_" + Attribute + CStr(photoCounter) + ".jpg"
+                            ImagePathFile_cur = Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + photoNameMod + "_" + DE.Guid.ToString + "_" + Attribute + CStr(photoCounter) + ".jpg"
                         Else
-                            ImagePathFile_cur = Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + CStr(photoNameMod) + "_" + Attribute + CStr(photoCounter) + ".jpg"
+                            ImagePathFile_cur = Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + photoNameMod + "_" + Attribute + CStr(photoCounter) + ".jpg"
                         End If
 
                         ' Retrieve current image
@@ -1299,12 +1269,12 @@ Public Class ADExport
                     sbExpImage.Remove(sbExpImage.Length - 1, 1)
                 Else
                     ' Set STATIC part of export file...
-                    If File.Exists(Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + CStr(photoNameMod) + "_" + Attribute + ".jpg") Then
+                    If File.Exists(Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + photoNameMod + "_" + Attribute + ".jpg") Then
                         ' Single value: same naming rule without the index, such as
                         ' u1_thumbnailPhoto.jpg or u1_<guid>_thumbnailPhoto.jpg.
-                        ImagePathFile_cur = Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + CStr(photoNameMod) + "_" + CStr(DE.Guid.ToString) + "_" + Attribute + ".jpg"
+                        ImagePathFile_cur = Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + photoNameMod + "_" + DE.Guid.ToString + "_" + Attribute + ".jpg"
                     Else
-                        ImagePathFile_cur = Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + CStr(photoNameMod) + "_" + Attribute + ".jpg"
+                        ImagePathFile_cur = Path.GetDirectoryName(curADixExportJobDef.ExpFile) + "\" + photoNameMod + "_" + Attribute + ".jpg"
                     End If
 
                     ' Retrieve current image
