@@ -283,7 +283,7 @@ Public Class ADImport
                         If objClassDef.HasChildNodes Then
                             curMandatoryAttributes = ""
                             For Each singleDef As Xml.XmlNode In objClassDef
-                                If singleDef.Name.ToString.ToUpper() = "MANDATORYATTRIBUTES" Then _
+                                If singleDef.Name.ToUpper() = "MANDATORYATTRIBUTES" Then _
                                   curMandatoryAttributes = singleDef.InnerText
                             Next
                             curHashTable.Add(curClass, curMandatoryAttributes)
@@ -740,8 +740,8 @@ Public Class ADImport
             ' Finally always hands back three elements, also after an exception. attribPath is
             ' whatever name the row was last logged under.
             curADixResult(0) = updateLogEntry.ToString()
-            curADixResult(1) = curImportOpState.ToString()
-            curADixResult(2) = attribPath.ToString()
+            curADixResult(1) = curImportOpState
+            curADixResult(2) = attribPath
             ImportData = curADixResult
 
         End Try
@@ -808,7 +808,6 @@ Public Class ADImport
                 Case Else
 
                     Dim curSearchResultCollection As SearchResultCollection
-                    Dim rootDSE As String
                     Using rootDsEntry As New DirectoryEntry()
                         rootDsEntry.AuthenticationType = AuthenticationTypes.Secure
                         rootDsEntry.Path = "LDAP://" & ADix.objADixADRootDSE.defaultNamingContext
@@ -840,9 +839,7 @@ Public Class ADImport
                             adixImportExists = "UPDATE"
                             ' The match is returned as a GUID path, so later binds do not depend
                             ' on the object's name.
-                            rootDSE = ADix.CTypeObjectGUID2String(curSearchResultCollection(0).Properties("objectGUID")(0))
-                            rootDSE = "LDAP://<GUID=" & rootDSE & ">"
-                            adixImportOpMode = rootDSE
+                            adixImportOpMode = "LDAP://<GUID=" & ADix.CTypeObjectGUID2String(curSearchResultCollection(0).Properties("objectGUID")(0)) & ">"
 
                         Case Else
                             adixImportExists = "ERROR"
@@ -1105,15 +1102,15 @@ Public Class ADImport
 
                 ' byGuid and byCN are set when the attribute is named in the ';'-separated
                 ' ConvStr2GUIDAttrib or ConvStr2OctetStrAttrib list. Their values are converted to
-                ' bytes before being written. The inner Split on ';' just returns the item itself.
+                ' bytes before being written.
                 For Each strAttribName As String In Split(ADix.objADixImportSettings.ConvStr2GUIDAttrib, ";")
-                    If attribute.ToUpper() = Split(strAttribName.ToUpper(), ";").GetValue(0) Then
+                    If attribute.ToUpper() = strAttribName.ToUpper() Then
                         byGuid = True
                     End If
                 Next
 
                 For Each strAttribName As String In Split(ADix.objADixImportSettings.ConvStr2OctetStrAttrib, ";")
-                    If attribute.ToUpper() = Split(strAttribName.ToUpper(), ";").GetValue(0) Then
+                    If attribute.ToUpper() = strAttribName.ToUpper() Then
                         byCN = True
                     End If
                 Next
@@ -1179,7 +1176,7 @@ Public Class ADImport
 
                                         curResult = "Attribute value(s) successfully cleared."
                                         sequenceID += 1
-                                        updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
+                                        updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
                                         cMdf = True
                                     End If
                                 End If
@@ -1231,7 +1228,7 @@ Public Class ADImport
                                         curResult = "Attribute value(s) successfully cleared."
                                         curDirectoryEntry.CommitChanges()
                                         sequenceID += 1
-                                        updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
+                                        updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
                                         ismember = True
                                         curDirectoryEntry.RefreshCache(New String() {attribute})
                                     End If
@@ -1291,7 +1288,7 @@ Public Class ADImport
                                     curAttributeArr(0) = "Error"
                                     finalLogState = "Error"
                                     sequenceID += 1
-                                    updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & ",""" & curResult & """"))
+                                    updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & ",""" & curResult & """"))
                                     ' Exit Function still runs the Finally block, so the log line
                                     ' and Error state are returned. Any further values in the cell
                                     ' are not processed.
@@ -1314,17 +1311,17 @@ Public Class ADImport
                                             Then
                                                 If ace.Trustee = ADix.objADixPublic.AccEVERYONE Then
                                                     If curString.ToUpper = "$TRUE" Or curString.ToUpper = "TRUE" Then
-                                                        ace.AceType = 6
+                                                        ace.AceType = System.Security.AccessControl.AceType.AccessDeniedObject
                                                     Else
-                                                        ace.AceType = 5
+                                                        ace.AceType = System.Security.AccessControl.AceType.AccessAllowedObject
                                                     End If
                                                     permSet4everyone = True
                                                 End If
                                                 If ace.Trustee = ADix.objADixPublic.AccSELF Then
                                                     If curString.ToUpper = "$TRUE" Or curString.ToUpper = "TRUE" Then
-                                                        ace.AceType = 6
+                                                        ace.AceType = System.Security.AccessControl.AceType.AccessDeniedObject
                                                     Else
-                                                        ace.AceType = 5
+                                                        ace.AceType = System.Security.AccessControl.AceType.AccessAllowedObject
                                                     End If
                                                     permSet4self = True
                                                 End If
@@ -1339,7 +1336,7 @@ Public Class ADImport
                                         curAttributeArr(0) = "Error"
                                         finalLogState = "Error"
                                         sequenceID += 1
-                                        updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & ",""" & curResult & """"))
+                                        updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & ",""" & curResult & """"))
 
                                         Exit Function
 
@@ -1357,7 +1354,7 @@ Public Class ADImport
                                     curAttributeArr(0) = "Error"
                                     finalLogState = "Error"
                                     sequenceID += 1
-                                    updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & ",""" & curResult & """"))
+                                    updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & ",""" & curResult & """"))
                                 Else
                                     ' Deletion protection is a pair of Deny rules for EVERYONE on
                                     ' Delete and DeleteTree. False removes rules that match these
@@ -1602,10 +1599,7 @@ Public Class ADImport
                                         curString = curString.Replace("\", "\\")
                                         If File.Exists(curString) Then
                                             Try
-                                                Dim imageStream() As Byte
-                                                imageStream = File.ReadAllBytes(curString)
-                                                curDirectoryEntry.Properties("thumbnailPhoto").Value = imageStream
-                                                imageStream = Nothing
+                                                curDirectoryEntry.Properties("thumbnailPhoto").Value = File.ReadAllBytes(curString)
                                             Catch ex As Exception
                                                 curResult = "Error: " & ex.Message.Replace("\", "\\")
                                                 curAttributeArr(0) = "Error"
@@ -1629,10 +1623,7 @@ Public Class ADImport
                                         curString = curString.Replace("\", "\\")
                                         If File.Exists(curString) Then
                                             Try
-                                                Dim imageStream() As Byte
-                                                imageStream = File.ReadAllBytes(curString)
-                                                curDirectoryEntry.Properties("thumbnailLogo").Value = imageStream
-                                                imageStream = Nothing
+                                                curDirectoryEntry.Properties("thumbnailLogo").Value = File.ReadAllBytes(curString)
                                             Catch ex As Exception
                                                 curResult = "Error: " & ex.Message.Replace("\", "\\")
                                                 curAttributeArr(0) = "Error"
@@ -1653,10 +1644,7 @@ Public Class ADImport
                                         curString = curString.Replace("\", "\\")
                                         If File.Exists(curString) Then
                                             Try
-                                                Dim imageStream() As Byte
-                                                imageStream = File.ReadAllBytes(curString)
-                                                curDirectoryEntry.Properties("jpegPhoto").Add(imageStream)
-                                                imageStream = Nothing
+                                                curDirectoryEntry.Properties("jpegPhoto").Add(File.ReadAllBytes(curString))
                                                 curResult = "Attribute value successfully added."
                                             Catch ex As Exception
                                                 curResult = "Error: " & ex.Message.Replace("\", "\\")
@@ -1682,7 +1670,7 @@ Public Class ADImport
                                             ' the attribute emptied.
                                             curDirectoryEntry.CommitChanges()
                                             sequenceID += 1
-                                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
+                                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
 
                                             ' modify substitution value as addition
                                             replTemp = "ADD"
@@ -1690,10 +1678,7 @@ Public Class ADImport
                                             curString = curString.Replace("\", "\\")
                                             If File.Exists(curString) Then
                                                 Try
-                                                    Dim imageStream() As Byte
-                                                    imageStream = File.ReadAllBytes(curString)
-                                                    curDirectoryEntry.Properties("jpegPhoto").Add(imageStream)
-                                                    imageStream = Nothing
+                                                    curDirectoryEntry.Properties("jpegPhoto").Add(File.ReadAllBytes(curString))
                                                     curResult = "Attribute value successfully added."
                                                 Catch ex As Exception
                                                     curResult = "Error: " & ex.Message.Replace("\", "\\")
@@ -1709,10 +1694,7 @@ Public Class ADImport
                                             curString = curString.Replace("\", "\\")
                                             If File.Exists(curString) Then
                                                 Try
-                                                    Dim imageStream() As Byte
-                                                    imageStream = File.ReadAllBytes(curString)
-                                                    curDirectoryEntry.Properties("jpegPhoto").Value = imageStream
-                                                    imageStream = Nothing
+                                                    curDirectoryEntry.Properties("jpegPhoto").Value = File.ReadAllBytes(curString)
                                                 Catch ex As Exception
                                                     curResult = "Error: " & ex.Message.Replace("\", "\\")
                                                     curAttributeArr(0) = "Error"
@@ -1733,10 +1715,7 @@ Public Class ADImport
                                         curString = curString.Replace("\", "\\")
                                         If File.Exists(curString) Then
                                             Try
-                                                Dim imageStream() As Byte
-                                                imageStream = File.ReadAllBytes(curString)
-                                                curDirectoryEntry.Properties("Photo").Add(imageStream)
-                                                imageStream = Nothing
+                                                curDirectoryEntry.Properties("Photo").Add(File.ReadAllBytes(curString))
                                                 curResult = "Attribute value successfully added."
                                             Catch ex As Exception
                                                 curResult = "Error: " & ex.Message.Replace("\", "\\")
@@ -1759,7 +1738,7 @@ Public Class ADImport
                                             curResult = "Attribute value(s) successfully cleared."
                                             curDirectoryEntry.CommitChanges()
                                             sequenceID += 1
-                                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
+                                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
 
                                             ' modify substitution value as addition
                                             replTemp = "ADD"
@@ -1767,10 +1746,7 @@ Public Class ADImport
                                             curString = curString.Replace("\", "\\")
                                             If File.Exists(curString) Then
                                                 Try
-                                                    Dim imageStream() As Byte
-                                                    imageStream = File.ReadAllBytes(curString)
-                                                    curDirectoryEntry.Properties("Photo").Add(imageStream)
-                                                    imageStream = Nothing
+                                                    curDirectoryEntry.Properties("Photo").Add(File.ReadAllBytes(curString))
                                                     curResult = "Attribute value successfully added."
                                                 Catch ex As Exception
                                                     curResult = "Error: " & ex.Message.Replace("\", "\\")
@@ -1786,10 +1762,7 @@ Public Class ADImport
                                             curString = curString.Replace("\", "\\")
                                             If File.Exists(curString) Then
                                                 Try
-                                                    Dim imageStream() As Byte
-                                                    imageStream = File.ReadAllBytes(curString)
-                                                    curDirectoryEntry.Properties("Photo").Value = imageStream
-                                                    imageStream = Nothing
+                                                    curDirectoryEntry.Properties("Photo").Value = File.ReadAllBytes(curString)
                                                 Catch ex As Exception
                                                     curResult = "Error: " & ex.Message.Replace("\", "\\")
                                                     curAttributeArr(0) = "Error"
@@ -1812,11 +1785,9 @@ Public Class ADImport
                                 Select Case replTemp
                                     Case "ADD"
                                         If byGuid Then
-                                            Dim ste() As Byte = GetGUIDfromString(curString)
-                                            curDirectoryEntry.Properties(attribute).Add(ste)
+                                            curDirectoryEntry.Properties(attribute).Add(GetGUIDfromString(curString))
                                         ElseIf byCN Then
-                                            Dim ste() As Byte = GetOctetStringfromString(curString)
-                                            curDirectoryEntry.Properties(attribute).Add(ste)
+                                            curDirectoryEntry.Properties(attribute).Add(GetOctetStringfromString(curString))
                                         Else
                                             If curString.ToUpper = "$TRUE" Then
                                                 curDirectoryEntry.Properties(attribute).Add(True)
@@ -1848,15 +1819,13 @@ Public Class ADImport
                                             curResult = "Attribute value(s) successfully cleared."
                                             curDirectoryEntry.CommitChanges()
                                             sequenceID += 1
-                                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
+                                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
 
                                             ' add the value after clearing the attribute
                                             If byGuid Then
-                                                Dim ste() As Byte = GetGUIDfromString(curString)
-                                                curDirectoryEntry.Properties(attribute).Add(ste)
+                                                curDirectoryEntry.Properties(attribute).Add(GetGUIDfromString(curString))
                                             ElseIf byCN Then
-                                                Dim ste() As Byte = GetOctetStringfromString(curString)
-                                                curDirectoryEntry.Properties(attribute).Add(ste)
+                                                curDirectoryEntry.Properties(attribute).Add(GetOctetStringfromString(curString))
                                             Else
                                                 If curString.ToUpper = "$TRUE" Then
                                                     curDirectoryEntry.Properties(attribute).Add(True)
@@ -1871,11 +1840,9 @@ Public Class ADImport
 
                                         Else
                                             If byGuid Then
-                                                Dim ste() As Byte = GetGUIDfromString(curString)
-                                                curDirectoryEntry.Properties(attribute).Value = ste
+                                                curDirectoryEntry.Properties(attribute).Value = GetGUIDfromString(curString)
                                             ElseIf byCN Then
-                                                Dim ste() As Byte = GetOctetStringfromString(curString)
-                                                curDirectoryEntry.Properties(attribute).Value = ste
+                                                curDirectoryEntry.Properties(attribute).Value = GetOctetStringfromString(curString)
                                             Else
                                                 If curString.ToUpper = "$TRUE" Then
                                                     curDirectoryEntry.Properties(attribute).Value = True
@@ -1894,7 +1861,7 @@ Public Class ADImport
                         ' One commit and one log line per value.
                         curDirectoryEntry.CommitChanges()
                         sequenceID += 1
-                        updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & ",""" & curResult & """"))
+                        updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & ",""" & curResult & """"))
 
                     Catch e As Exception
                         ' The inner exception's text is logged when there is one; otherwise the
@@ -1908,7 +1875,7 @@ Public Class ADImport
                         curAttributeArr(0) = "Error"
                         finalLogState = "Error"
                         sequenceID += 1
-                        updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & "," & Regex.Replace("""" & curResult & """", "\r|\n", "")))
+                        updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & "," & Regex.Replace("""" & curResult & """", "\r|\n", "")))
 
                     End Try
 
@@ -1924,14 +1891,14 @@ Public Class ADImport
             curAttributeArr(0) = "Error"
             finalLogState = "Error"
             sequenceID += 1
-            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & "," & Regex.Replace("""" & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "")))
+            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & "," & Regex.Replace("""" & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "")))
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = True
 
             curAttributeArr(0) = "Error"
             finalLogState = "Error"
             sequenceID += 1
-            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & "," & Regex.Replace("""" & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "")))
+            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " [" & ADix.EscapeDoubleQuote(curString) & "]""," & curAttributeArr(0) & "," & Regex.Replace("""" & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "")))
 
         Finally
 
@@ -1984,13 +1951,13 @@ Public Class ADImport
                         If curMandatoryAttribute.ToUpper() <> "ADIXMAN" Then
                             updDirectoryEntry.Properties(curMandatoryAttribute).Add(mandatoryAttributes.Item(curMandatoryAttribute))
                             sequenceID += 1
-                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & curMandatoryAttribute & " [" & ADix.EscapeDoubleQuote(CStr(mandatoryAttributes.Item(curMandatoryAttribute))) & "]""," & CStr(curErrorCode) & ",Mandatory attribute successfully added."))
+                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & curMandatoryAttribute & " [" & ADix.EscapeDoubleQuote(CStr(mandatoryAttributes.Item(curMandatoryAttribute))) & "]""," & curErrorCode & ",Mandatory attribute successfully added."))
                         End If
                     Next
 
                     updDirectoryEntry.CommitChanges()
                     sequenceID += 1
-                    updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & ADix.EscapeDoubleQuote(curDN) & """," & CStr(curErrorCode) & ",Mandatory attributes successfully committed. Create object was successful."))
+                    updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & ADix.EscapeDoubleQuote(curDN) & """," & curErrorCode & ",Mandatory attributes successfully committed. Create object was successful."))
 
                     ' The GUID is read after the commit, so the returned path points to the
                     ' created object and still works after a rename.
@@ -2009,7 +1976,7 @@ Public Class ADImport
                             CObj(curPropertyInterface).AccountDisabled = False
                             curPropertyInterface.SetInfo()
                             sequenceID += 1
-                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & ADix.EscapeDoubleQuote(curDN) & """," & CStr(curErrorCode) & ",Account successfully enabled."))
+                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & ADix.EscapeDoubleQuote(curDN) & """," & curErrorCode & ",Account successfully enabled."))
                         Catch e As Exception
                             If e.InnerException Is Nothing Then
                                 curOpMode = "Account could not be enabled: " & Regex.Replace(Err.Description, """", "")
@@ -2020,7 +1987,7 @@ Public Class ADImport
                             ' A failed enable is a Warning; the object exists and stays created.
                             curErrorCode = "Warning"
                             sequenceID += 1
-                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & ADix.EscapeDoubleQuote(curDN) & """," & CStr(curErrorCode) & "," & Regex.Replace("""" & curOpMode & """", "\r|\n", "")))
+                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & ADix.EscapeDoubleQuote(curDN) & """," & curErrorCode & "," & Regex.Replace("""" & curOpMode & """", "\r|\n", "")))
                         End Try
                     End If
                 End Using
@@ -2031,12 +1998,12 @@ Public Class ADImport
             ' changes'.
             curErrorCode = "Error"
             sequenceID += 1
-            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",""" & ADix.EscapeDoubleQuote(curDN) & """,Error," & Regex.Replace("""Error while committing changes: " & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "") & ",,,"))
+            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",""" & ADix.EscapeDoubleQuote(curDN) & """,Error," & Regex.Replace("""Error while committing changes: " & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "") & ",,,"))
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = True
             curErrorCode = "Error"
             sequenceID += 1
-            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",""" & ADix.EscapeDoubleQuote(curDN) & """,Error," & Regex.Replace("""Error while committing changes: " & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "") & ",,,"))
+            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",""" & ADix.EscapeDoubleQuote(curDN) & """,Error," & Regex.Replace("""Error while committing changes: " & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "") & ",,,"))
         Finally
 
             'REMOVES THE TRAILING LINE BREAK
@@ -2058,7 +2025,6 @@ Public Class ADImport
     ''' </summary>
     Public Shared Function DeleteObject(ByVal objectPath As String, ByVal adixDel As String, ByVal transactionID As String, ByVal sequenceID As String) As Array
 
-        Dim errResult As String = "OK"
         Dim Result As String = "OK"
         Dim pathResult As String = "Object state unknown"
         Dim curResult() As String
@@ -2093,20 +2059,18 @@ Public Class ADImport
             'WRITES THE LOG ENTRY
 
             sequenceID += 1
-            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""ADIXDEL [" & ADix.EscapeDoubleQuote(adixDel) & "]""," & CStr(Result) & ",""" & pathResult & """"))
+            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""ADIXDEL [" & ADix.EscapeDoubleQuote(adixDel) & "]""," & Result & ",""" & pathResult & """"))
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = False
             Result = "Error"
-            errResult = "Error"
             sequenceID += 1
-            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""ADIXDEL [" & ADix.EscapeDoubleQuote(adixDel) & "]""," & CStr(Result) & "," & Regex.Replace("""" & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "")))
+            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""ADIXDEL [" & ADix.EscapeDoubleQuote(adixDel) & "]""," & Result & "," & Regex.Replace("""" & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "")))
 
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = True
             Result = "Error"
-            errResult = "Error"
             sequenceID += 1
-            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""ADIXDEL [" & ADix.EscapeDoubleQuote(adixDel) & "]""," & CStr(Result) & "," & Regex.Replace("""" & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "")))
+            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""ADIXDEL [" & ADix.EscapeDoubleQuote(adixDel) & "]""," & Result & "," & Regex.Replace("""" & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "")))
 
         Finally
 
@@ -2131,12 +2095,10 @@ Public Class ADImport
     ''' </summary>
     Public Shared Function SetComputerPrimaryGroup(ByVal computerDN As String, ByVal primaryGroupDN As String, ByVal transactionID As String, ByVal sequenceID As String) As Array
 
-        Dim errResult As String = "OK"
         Dim Result As String = "OK"
         Dim pathResult As String = "Primary group successfully set."
         Dim updateLogEntry As New StringBuilder
         Dim curResult() As String
-        Dim attribMod As String = primaryGroupDN
         Dim attribMember As String = "Primary Group"
 
         Try
@@ -2194,27 +2156,25 @@ Public Class ADImport
 
             ' The log line names the group DN under the label 'Primary Group'.
             sequenceID += 1
-            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribMember & " [" & ADix.EscapeDoubleQuote(attribMod) & "]""," & CStr(Result) & ",""" & CStr(pathResult) & """"))
+            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribMember & " [" & ADix.EscapeDoubleQuote(primaryGroupDN) & "]""," & Result & ",""" & pathResult & """"))
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = False
             Result = "Error"
-            errResult = "Error"
             sequenceID += 1
-            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribMember & " [" & ADix.EscapeDoubleQuote(attribMod) & "]""," & CStr(Result) & "," & Regex.Replace("""" & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "")))
+            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribMember & " [" & ADix.EscapeDoubleQuote(primaryGroupDN) & "]""," & Result & "," & Regex.Replace("""" & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "")))
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = True
             Result = "Error"
-            errResult = "Error"
             sequenceID += 1
-            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID.ToString() & "," & sequenceID & ",,,,""" & attribMember & " [" & ADix.EscapeDoubleQuote(attribMod) & "]""," & CStr(Result) & "," & Regex.Replace("""" & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "")))
+            updateLogEntry.Append((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribMember & " [" & ADix.EscapeDoubleQuote(primaryGroupDN) & "]""," & Result & "," & Regex.Replace("""" & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "")))
 
         Finally
 
             'REMOVES THE TRAILING LINE BREAK
             If Mid(updateLogEntry.ToString(), Len(updateLogEntry.ToString()) - 1, Len(updateLogEntry.ToString())) = vbCrLf Then
-                curResult = {Mid(updateLogEntry.ToString(), 1, Len(updateLogEntry.ToString()) - 2), errResult, sequenceID}
+                curResult = {Mid(updateLogEntry.ToString(), 1, Len(updateLogEntry.ToString()) - 2), Result, sequenceID}
             Else
-                curResult = {updateLogEntry.ToString(), errResult, sequenceID}
+                curResult = {updateLogEntry.ToString(), Result, sequenceID}
             End If
 
             SetComputerPrimaryGroup = curResult
