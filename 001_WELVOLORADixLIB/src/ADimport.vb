@@ -31,7 +31,7 @@ Public Class ADImport
         'VARIABLE DECLARATION
 
         Dim oStrBuildADixImportLog As New System.Text.StringBuilder
-        Dim startX As String = ""
+        Dim headerLine As String = ""
 
 
         'LOADS THE SOURCE CSV INTO A STREAMREADER
@@ -40,23 +40,23 @@ Public Class ADImport
             Using cfs As New FileStream(curADixImportJobDef.ImpFile, FileMode.Open, FileAccess.Read, FileShare.Read)
                 Using sread As New StreamReader(cfs, Encoding.Default)
 
-                    startX = sread.ReadLine()
-                    Dim m As String
-                    Dim aCap As String
-                    Dim arr() As String
-                    arr = Split(startX, curADixImportJobDef.ImpDel)
+                    headerLine = sread.ReadLine()
+                    Dim headerName As String
+                    Dim upperName As String
+                    Dim headerNames() As String
+                    headerNames = Split(headerLine, curADixImportJobDef.ImpDel)
                     ' PATH, CLASS, the key attribute and empty names are left out, so Attributes
                     ' lists only the columns that get written. E.g. header
                     ' 'path;class;sAMAccountName;mail' with key sAMAccountName gives 'mail'.
-                    For Each m In arr
-                        aCap = m.ToUpper()
-                        If aCap = "PATH" Then Continue For
-                        If aCap = "CLASS" Then Continue For
-                        If aCap = curADixImportJobDef.UpdKeyAttrib.ToUpper() Then Continue For
-                        If aCap = "" Then Continue For
+                    For Each headerName In headerNames
+                        upperName = headerName.ToUpper()
+                        If upperName = "PATH" Then Continue For
+                        If upperName = "CLASS" Then Continue For
+                        If upperName = curADixImportJobDef.UpdKeyAttrib.ToUpper() Then Continue For
+                        If upperName = "" Then Continue For
 
                         ' Add to the list of attributes
-                        curADixImportJobDef.Attributes += m + ";"
+                        curADixImportJobDef.Attributes += headerName + ";"
                     Next
                 End Using
             End Using
@@ -260,7 +260,7 @@ Public Class ADImport
     ''' </summary>
     Public Shared Function GetObjectClassDefs() As Hashtable
 
-        Dim callbackValue As Hashtable
+        Dim retHashTable As Hashtable
         Dim curHashTable As New Hashtable
         Dim oXmlDataDocument As New XmlDataDocument()
         Dim oXmlNode As XmlNode
@@ -299,11 +299,11 @@ Public Class ADImport
 
         Finally
 
-            callbackValue = curHashTable
+            retHashTable = curHashTable
 
         End Try
 
-        Return callbackValue
+        Return retHashTable
 
     End Function
 
@@ -370,7 +370,7 @@ Public Class ADImport
         Dim transId As Guid = Guid.NewGuid()
         Dim sqnId As Integer = 0
         Dim attributeList As New ArrayList
-        Dim curPath As Integer
+        Dim curColumn As Integer
         Dim curADixResult() As String = {"", "", ""}
         Dim rpl As Boolean = False
         Dim del As Boolean = False
@@ -382,7 +382,7 @@ Public Class ADImport
         Dim attribPath As String = curDataLine
         Dim mandatoryAttributesError As String = ""
         Dim curAttributeArr() As String = {"", "", ""}
-        Dim crObjADD() As String = {"", ""}
+        Dim rdnAndParent() As String = {"", ""}
         Dim mandatoryAttributes As New Hashtable
         Dim curImportOp() As String = {"", "", "", ""}
         Dim deletionResult() As String = {"", "", ""}
@@ -482,10 +482,10 @@ Public Class ADImport
                         ' PATH, CLASS and the key column are never written as attributes, and
                         ' empty cells are skipped. An empty cell therefore leaves the stored value
                         ' unchanged; clearing needs the \CLR\ marker.
-                        For curPath = 0 To attributeList.Count - 1
-                            If Not (curPath = curADixImportOp.HPos_Path) And Not (curPath = curADixImportOp.HPos_Class) And Not (curPath = curADixImportOp.HPos_UpdKeyAttrib) Then
-                                If attributeList.Item(curPath) <> "" Then
-                                    curAttributeArr = UpdateObject(attribPath, curADixImportOp.Header(curPath), attributeList.Item(curPath), transId.ToString(), sqnId, curADixImportJobDef)
+                        For curColumn = 0 To attributeList.Count - 1
+                            If Not (curColumn = curADixImportOp.HPos_Path) And Not (curColumn = curADixImportOp.HPos_Class) And Not (curColumn = curADixImportOp.HPos_UpdKeyAttrib) Then
+                                If attributeList.Item(curColumn) <> "" Then
+                                    curAttributeArr = UpdateObject(attribPath, curADixImportOp.Header(curColumn), attributeList.Item(curColumn), transId.ToString(), sqnId, curADixImportJobDef)
                                     updateLogEntry.AppendLine(curAttributeArr(0))
                                     sqnId = curAttributeArr(2)
                                     ' A failed attribute lowers the row to Warning, not Error, and
@@ -550,16 +550,16 @@ Public Class ADImport
                                 Try
                                     ' Element 0 is passed to CreateObject as the new object's RDN
                                     ' and element 1 as its parent container.
-                                    crObjADD = ADix.GetRDNFromDN(attributeList.Item(curADixImportOp.HPos_Path).ToString())
+                                    rdnAndParent = ADix.GetRDNFromDN(attributeList.Item(curADixImportOp.HPos_Path).ToString())
                                     ' A missing parent, an empty parent part, or any error while
                                     ' checking turns the row into Delayed rather than Error.
                                     ' Nothing is created, no error line is written, and the
                                     ' closing summary line is left out.
-                                    If crObjADD(1) = "" Then
+                                    If rdnAndParent(1) = "" Then
                                         delayObject = True
                                         curImportOpState = "Delayed"
                                     Else
-                                        If DirectoryEntry.Exists("LDAP://" & crObjADD(1)) Then
+                                        If DirectoryEntry.Exists("LDAP://" & rdnAndParent(1)) Then
                                             delayObject = False
                                         Else
                                             delayObject = True
@@ -583,7 +583,7 @@ Public Class ADImport
 
                             'CREATES THE OBJECT
 
-                            curImportOp = CreateObject(crObjADD(0), crObjADD(1), mandatoryAttributes, attributeList(curADixImportOp.HPos_Class), transId.ToString(), sqnId, curADixImportJobDef)
+                            curImportOp = CreateObject(rdnAndParent(0), rdnAndParent(1), mandatoryAttributes, attributeList(curADixImportOp.HPos_Class), transId.ToString(), sqnId, curADixImportJobDef)
                             updateLogEntry.AppendLine(curImportOp(0))
                             curImportOpState = curImportOp(1)
                             sqnId = curImportOp(2)
@@ -599,7 +599,7 @@ Public Class ADImport
                                 If attributeList.Item(curADixImportOp.HPos_Class).ToString().ToUpper = "COMPUTER" Then
                                     'SETS COMPUTER TO HAVE PRIMARYGROUP ACCORDING TO NAMING CONVENTION
 
-                                    curAttributeArr = SetComputerPrimaryGroup(crObjADD(0) & "," & crObjADD(1), ADix.GetDomainComputersGroupDN(attribPath), transId.ToString(), sqnId)
+                                    curAttributeArr = SetComputerPrimaryGroup(rdnAndParent(0) & "," & rdnAndParent(1), ADix.GetDomainComputersGroupDN(attribPath), transId.ToString(), sqnId)
                                     updateLogEntry.AppendLine(curAttributeArr(0))
                                     sqnId = curAttributeArr(2)
                                     If curAttributeArr(1).ToUpper = "ERROR" Then curImportOpState = "Warning"
@@ -607,19 +607,19 @@ Public Class ADImport
 
                                 'ADD FOLLOWING ATTRIBUTES TO CREATED OBJECT ($true/$false, Unicode Strings
 
-                                For curPath = 0 To attributeList.Count - 1
-                                    If Not (curPath = curADixImportOp.HPos_Path) And Not (curPath = curADixImportOp.HPos_Class) And Not (curPath = curADixImportOp.HPos_UpdKeyAttrib) Then
+                                For curColumn = 0 To attributeList.Count - 1
+                                    If Not (curColumn = curADixImportOp.HPos_Path) And Not (curColumn = curADixImportOp.HPos_Class) And Not (curColumn = curADixImportOp.HPos_UpdKeyAttrib) Then
                                         ' check if the value is empty
-                                        If attributeList.Item(curPath) <> "" Then
+                                        If attributeList.Item(curColumn) <> "" Then
                                             ' Mandatory attributes were already written by
                                             ' CreateObject and are not written again. Header names
                                             ' and the mandatoryAttributes keys are both upper
                                             ' case.
-                                            If Not (mandatoryAttributes.ContainsKey(curADixImportOp.Header(curPath).ToString().ToUpper())) Then
+                                            If Not (mandatoryAttributes.ContainsKey(curADixImportOp.Header(curColumn).ToString().ToUpper())) Then
                                                 ' curImportOp(3) is the new object's GUID path. It
                                                 ' stays valid even if a CN or OU column later in
                                                 ' this loop renames the object.
-                                                curAttributeArr = UpdateObject(curImportOp(3), curADixImportOp.Header(curPath), attributeList.Item(curPath), transId.ToString(), sqnId, curADixImportJobDef)
+                                                curAttributeArr = UpdateObject(curImportOp(3), curADixImportOp.Header(curColumn), attributeList.Item(curColumn), transId.ToString(), sqnId, curADixImportJobDef)
                                                 updateLogEntry.AppendLine(curAttributeArr(0))
                                                 sqnId = curAttributeArr(2)
                                                 If curAttributeArr(1).ToUpper = "ERROR" Then curImportOpState = "Warning"
@@ -774,13 +774,13 @@ Public Class ADImport
 
         'VARIABLE DECLARATION
 
-        Dim adixImportExists As String = ""
+        Dim adixImportOpMode As String = ""
         ' Returns {mode, value}: UPDATE with the path to bind, CREATE with the path to create, or
         ' ERROR with a message already wrapped in double quotes for the log. Only the PATH key
         ' turns a missing object into CREATE. With GUIDPATH or any other key a missing object is
         ' an ERROR, so new objects are created only when the key is PATH or the file has no key
         ' column.
-        Dim adixImportOpMode As String = ""
+        Dim adixImportOpValue As String = ""
         Dim curADixObjectResult() As String = {"", ""}
 
         Try
@@ -788,21 +788,21 @@ Public Class ADImport
 
                 Case "PATH"
                     If DirectoryEntry.Exists(pathValue.ToUpper()) Then
-                        adixImportExists = "UPDATE"
+                        adixImportOpMode = "UPDATE"
                     Else
-                        adixImportExists = "CREATE"
+                        adixImportOpMode = "CREATE"
                     End If
-                    adixImportOpMode = pathValue
+                    adixImportOpValue = pathValue
 
 
                 Case "GUIDPATH"
                     ' A GUIDPATH value must already be a bindable path; it is used as it stands.
                     If DirectoryEntry.Exists(updKeyAttribValue.ToUpper()) Then
-                        adixImportExists = "UPDATE"
-                        adixImportOpMode = updKeyAttribValue
+                        adixImportOpMode = "UPDATE"
+                        adixImportOpValue = updKeyAttribValue
                     Else
-                        adixImportExists = "ERROR"
-                        adixImportOpMode = """Could not update object '" & updKeyAttribValue & "', because this object does not exist. Object will be skipped."""
+                        adixImportOpMode = "ERROR"
+                        adixImportOpValue = """Could not update object '" & updKeyAttribValue & "', because this object does not exist. Object will be skipped."""
                     End If
 
                 Case Else
@@ -832,18 +832,18 @@ Public Class ADImport
                     ' Exactly one match is required; none or several end the row as ERROR.
                     Select Case curSearchResultCollection.Count
                         Case 0
-                            adixImportExists = "ERROR"
-                            adixImportOpMode = """Could not update object, because no object to update was found (" & updKeyAttrib & "=" & updKeyAttribValue & "). Object will be skipped."""
+                            adixImportOpMode = "ERROR"
+                            adixImportOpValue = """Could not update object, because no object to update was found (" & updKeyAttrib & "=" & updKeyAttribValue & "). Object will be skipped."""
 
                         Case 1
-                            adixImportExists = "UPDATE"
+                            adixImportOpMode = "UPDATE"
                             ' The match is returned as a GUID path, so later binds do not depend
                             ' on the object's name.
-                            adixImportOpMode = "LDAP://<GUID=" & ADix.CTypeObjectGUID2String(curSearchResultCollection(0).Properties("objectGUID")(0)) & ">"
+                            adixImportOpValue = "LDAP://<GUID=" & ADix.CTypeObjectGUID2String(curSearchResultCollection(0).Properties("objectGUID")(0)) & ">"
 
                         Case Else
-                            adixImportExists = "ERROR"
-                            adixImportOpMode = """Could not update object, because multiple objects to update were found (" & updKeyAttrib & "=" & updKeyAttribValue & "). Object will be skipped."""
+                            adixImportOpMode = "ERROR"
+                            adixImportOpValue = """Could not update object, because multiple objects to update were found (" & updKeyAttrib & "=" & updKeyAttribValue & "). Object will be skipped."""
 
                     End Select
                     curSearchResultCollection.Dispose()
@@ -853,16 +853,16 @@ Public Class ADImport
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = False
             ' Exceptions become an ERROR result rather than propagating. Quotes and line breaks
             ' are removed for the log.
-            adixImportExists = "ERROR"
-            adixImportOpMode = Regex.Replace("""Error while determining import operation mode: " & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "")
+            adixImportOpMode = "ERROR"
+            adixImportOpValue = Regex.Replace("""Error while determining import operation mode: " & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "")
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = True
-            adixImportExists = "ERROR"
-            adixImportOpMode = Regex.Replace("""Error while determining import operation mode: " & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "")
+            adixImportOpMode = "ERROR"
+            adixImportOpValue = Regex.Replace("""Error while determining import operation mode: " & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "")
 
         Finally
-            curADixObjectResult(0) = adixImportExists
-            curADixObjectResult(1) = adixImportOpMode
+            curADixObjectResult(0) = adixImportOpMode
+            curADixObjectResult(1) = adixImportOpValue
             GetImportOperationMode = curADixObjectResult
         End Try
 
@@ -875,11 +875,11 @@ Public Class ADImport
 
         'VARIABLE DECLARATION
 
-        Dim adixImportExists As String = ""
+        Dim adixImportOpMode As String = ""
         ' Resolves the object to delete from the key attribute and returns {DELETE, path} or
         ' {ERROR, quoted message}. With PATH as key the object must exist here, since there is no
         ' create fallback.
-        Dim adixImportOpMode As String = ""
+        Dim adixImportOpValue As String = ""
         Dim curADixObjectResult() As String = {"", ""}
         Dim curDirectoryEntry As DirectoryEntry
 
@@ -888,11 +888,11 @@ Public Class ADImport
 
                 Case "PATH"
                     If DirectoryEntry.Exists(updKeyAttribValue.ToUpper()) Then
-                        adixImportExists = "DELETE"
-                        adixImportOpMode = updKeyAttribValue
+                        adixImportOpMode = "DELETE"
+                        adixImportOpValue = updKeyAttribValue
                     Else
-                        adixImportExists = "ERROR"
-                        adixImportOpMode = """Could not delete object '" & updKeyAttribValue & "', because this object does not exist. Object will be skipped."""
+                        adixImportOpMode = "ERROR"
+                        adixImportOpValue = """Could not delete object '" & updKeyAttribValue & "', because this object does not exist. Object will be skipped."""
                     End If
 
 
@@ -902,13 +902,13 @@ Public Class ADImport
 
                         Using curDirectoryEntry
                             curDirectoryEntry.RefreshCache(New String() {"distinguishedName"})
-                            adixImportOpMode = "LDAP://" & curDirectoryEntry.Properties("distinguishedName").Value.ToString()
+                            adixImportOpValue = "LDAP://" & curDirectoryEntry.Properties("distinguishedName").Value.ToString()
 
                         End Using
-                        adixImportExists = "DELETE"
+                        adixImportOpMode = "DELETE"
                     Else
-                        adixImportExists = "ERROR"
-                        adixImportOpMode = """Could not delete object '" & updKeyAttribValue & "', because this object does not exist. Object will be skipped."""
+                        adixImportOpMode = "ERROR"
+                        adixImportOpValue = """Could not delete object '" & updKeyAttribValue & "', because this object does not exist. Object will be skipped."""
                     End If
 
 
@@ -933,17 +933,17 @@ Public Class ADImport
                     Select Case curSearchResultCollection.Count
 
                         Case 0
-                            adixImportExists = "ERROR"
-                            adixImportOpMode = """Could not delete object, because this object does not exist (" & updKeyAttrib & "=" & updKeyAttribValue & "). Object will be skipped."""
+                            adixImportOpMode = "ERROR"
+                            adixImportOpValue = """Could not delete object, because this object does not exist (" & updKeyAttrib & "=" & updKeyAttribValue & "). Object will be skipped."""
 
                         Case 1
-                            adixImportExists = "DELETE"
+                            adixImportOpMode = "DELETE"
                             ' The search result's own ADsPath is returned as it is.
-                            adixImportOpMode = curSearchResultCollection(0).Path
+                            adixImportOpValue = curSearchResultCollection(0).Path
 
                         Case Else
-                            adixImportExists = "ERROR"
-                            adixImportOpMode = """Could not delete object, because multiple objects to delete where found (" & updKeyAttrib & "=" & updKeyAttribValue & "). Object will be skipped."""
+                            adixImportOpMode = "ERROR"
+                            adixImportOpValue = """Could not delete object, because multiple objects to delete where found (" & updKeyAttrib & "=" & updKeyAttribValue & "). Object will be skipped."""
 
                     End Select
                     curSearchResultCollection.Dispose()
@@ -951,16 +951,16 @@ Public Class ADImport
             End Select
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = False
-            adixImportExists = "ERROR"
-            adixImportOpMode = Regex.Replace("""Error while determining object path: " & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "")
+            adixImportOpMode = "ERROR"
+            adixImportOpValue = Regex.Replace("""Error while determining object path: " & Regex.Replace(Err.Description, """", "") & """", "\r|\n", "")
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = True
-            adixImportExists = "ERROR"
-            adixImportOpMode = Regex.Replace("""Error while determining object path: " & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "")
+            adixImportOpMode = "ERROR"
+            adixImportOpValue = Regex.Replace("""Error while determining object path: " & Regex.Replace(Err.Description & e.StackTrace, """", "") & """", "\r|\n", "")
 
         Finally
-            curADixObjectResult(0) = adixImportExists
-            curADixObjectResult(1) = adixImportOpMode
+            curADixObjectResult(0) = adixImportOpMode
+            curADixObjectResult(1) = adixImportOpValue
             GetObjectPath2Delete = curADixObjectResult
         End Try
 
@@ -1048,13 +1048,13 @@ Public Class ADImport
         Dim replTemp As String = "RPL"
         Dim curResult As String = "Attribute successfully updated."
         Dim curString As String = ""
-        Dim cMdf As Boolean = False
-        Dim ismember As Boolean = False
-        Dim dnMdf As String = ""
+        Dim isMemberOfCleared As Boolean = False
+        Dim isMemberCleared As Boolean = False
+        Dim objectDN As String = ""
         Dim impSamMember As String = ""
         Dim impSamMemberOf As String = ""
         Dim byGuid As Boolean = False
-        Dim byCN As Boolean = False
+        Dim byOctetString As Boolean = False
         Dim attribVal As Array
 
         Try
@@ -1095,14 +1095,14 @@ Public Class ADImport
 
                 ' get DN of the DirectoryEntry
                 If curDirectoryEntry.Properties("distinguishedName").Value IsNot Nothing Then
-                    dnMdf = curDirectoryEntry.Properties("distinguishedName").Value.ToString()
+                    objectDN = curDirectoryEntry.Properties("distinguishedName").Value.ToString()
                 Else
-                    dnMdf = ""
+                    objectDN = ""
                 End If
 
-                ' byGuid and byCN are set when the attribute is named in the ';'-separated
-                ' ConvStr2GUIDAttrib or ConvStr2OctetStrAttrib list. Their values are converted to
-                ' bytes before being written.
+                ' byGuid and byOctetString are set when the attribute is named in the
+                ' ';'-separated ConvStr2GUIDAttrib or ConvStr2OctetStrAttrib list. Their values are
+                ' converted to bytes before being written.
                 For Each strAttribName As String In Split(ADix.objADixImportSettings.ConvStr2GUIDAttrib, ";")
                     If attribute.ToUpper() = strAttribName.ToUpper() Then
                         byGuid = True
@@ -1111,7 +1111,7 @@ Public Class ADImport
 
                 For Each strAttribName As String In Split(ADix.objADixImportSettings.ConvStr2OctetStrAttrib, ";")
                     If attribute.ToUpper() = strAttribName.ToUpper() Then
-                        byCN = True
+                        byOctetString = True
                     End If
                 Next
 
@@ -1142,9 +1142,9 @@ Public Class ADImport
                                 If curADixImportJobDef.ClrMemberOf Then
                                     ' memberOf is maintained by the directory from the groups'
                                     ' member lists. It is cleared by removing this object's DN
-                                    ' from each group, and cMdf makes that happen once per cell,
-                                    ' before the first value.
-                                    If Not cMdf Then
+                                    ' from each group, and isMemberOfCleared makes that happen
+                                    ' once per cell, before the first value.
+                                    If Not isMemberOfCleared Then
                                         If Not curDirectoryEntry.Properties("memberOf").Value Is Nothing Then
                                             ' PropertyValueCollection.Value returns a single
                                             ' string when there is one value and an object array
@@ -1155,7 +1155,7 @@ Public Class ADImport
                                                 Using updDirectoryEntry As New DirectoryEntry()
                                                     updDirectoryEntry.Path = "LDAP://" & curDirectoryEntry.Properties("memberOf").Value
                                                     updDirectoryEntry.RefreshCache(New String() {"member"})
-                                                    updDirectoryEntry.Properties("member").Remove(dnMdf)
+                                                    updDirectoryEntry.Properties("member").Remove(objectDN)
                                                     updDirectoryEntry.CommitChanges()
                                                 End Using
                                             Else
@@ -1163,7 +1163,7 @@ Public Class ADImport
                                                     Using updDirectoryEntry As New DirectoryEntry()
                                                         updDirectoryEntry.Path = "LDAP://" & curMemberOf
                                                         updDirectoryEntry.RefreshCache(New String() {"member"})
-                                                        updDirectoryEntry.Properties("member").Remove(dnMdf)
+                                                        updDirectoryEntry.Properties("member").Remove(objectDN)
                                                         updDirectoryEntry.CommitChanges()
                                                     End Using
                                                 Next
@@ -1177,7 +1177,7 @@ Public Class ADImport
                                         curResult = "Attribute value(s) successfully cleared."
                                         sequenceID += 1
                                         updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
-                                        cMdf = True
+                                        isMemberOfCleared = True
                                     End If
                                 End If
 
@@ -1196,7 +1196,7 @@ Public Class ADImport
                                             updDirectoryEntry.RefreshCache(New String() {"member"})
                                             ' The group is changed and committed directly. Nothing
                                             ' on the object itself changes in this case.
-                                            updDirectoryEntry.Properties("member").Add(dnMdf)
+                                            updDirectoryEntry.Properties("member").Add(objectDN)
                                             updDirectoryEntry.CommitChanges()
                                         End Using
                                         curResult = "Attribute value successfully added."
@@ -1206,7 +1206,7 @@ Public Class ADImport
                                     Using updDirectoryEntry As New DirectoryEntry()
                                         updDirectoryEntry.Path = "LDAP://" & curString
                                         updDirectoryEntry.RefreshCache(New String() {"member"})
-                                        updDirectoryEntry.Properties("member").Add(dnMdf)
+                                        updDirectoryEntry.Properties("member").Add(objectDN)
                                         updDirectoryEntry.CommitChanges()
                                     End Using
                                     curResult = "Attribute value successfully added."
@@ -1220,16 +1220,16 @@ Public Class ADImport
                                 'CLEARS ALL MEMBERS OF ITEMS FROM THE DIRECTORY ENTRY
 
                                 If curADixImportJobDef.ClrMember Then
-                                    ' ismember limits the clearing to the first value of the cell.
-                                    ' It is committed at once so the following adds start from an
-                                    ' empty member list.
-                                    If Not ismember Then
+                                    ' isMemberCleared limits the clearing to the first value of
+                                    ' the cell. It is committed at once so the following adds
+                                    ' start from an empty member list.
+                                    If Not isMemberCleared Then
                                         curDirectoryEntry.Properties(attribute).Clear()
                                         curResult = "Attribute value(s) successfully cleared."
                                         curDirectoryEntry.CommitChanges()
                                         sequenceID += 1
                                         updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribute & " []""," & curAttributeArr(0) & ",""" & curResult & """"))
-                                        ismember = True
+                                        isMemberCleared = True
                                         curDirectoryEntry.RefreshCache(New String() {attribute})
                                     End If
                                 End If
@@ -1786,7 +1786,7 @@ Public Class ADImport
                                     Case "ADD"
                                         If byGuid Then
                                             curDirectoryEntry.Properties(attribute).Add(GetGUIDfromString(curString))
-                                        ElseIf byCN Then
+                                        ElseIf byOctetString Then
                                             curDirectoryEntry.Properties(attribute).Add(GetOctetStringfromString(curString))
                                         Else
                                             If curString.ToUpper = "$TRUE" Then
@@ -1824,7 +1824,7 @@ Public Class ADImport
                                             ' add the value after clearing the attribute
                                             If byGuid Then
                                                 curDirectoryEntry.Properties(attribute).Add(GetGUIDfromString(curString))
-                                            ElseIf byCN Then
+                                            ElseIf byOctetString Then
                                                 curDirectoryEntry.Properties(attribute).Add(GetOctetStringfromString(curString))
                                             Else
                                                 If curString.ToUpper = "$TRUE" Then
@@ -1841,7 +1841,7 @@ Public Class ADImport
                                         Else
                                             If byGuid Then
                                                 curDirectoryEntry.Properties(attribute).Value = GetGUIDfromString(curString)
-                                            ElseIf byCN Then
+                                            ElseIf byOctetString Then
                                                 curDirectoryEntry.Properties(attribute).Value = GetOctetStringfromString(curString)
                                             Else
                                                 If curString.ToUpper = "$TRUE" Then
@@ -1933,7 +1933,7 @@ Public Class ADImport
         'VARIABLE DECLARATION
 
         Dim curErrorCode As String = "OK"
-        Dim curOpMode As String = ""
+        Dim enableError As String = ""
         Dim updateLogEntry As New StringBuilder
         Dim curResult() As String
         Dim curDN As String
@@ -1942,11 +1942,11 @@ Public Class ADImport
         curDN = "LDAP://" & rDN & "," & parentPath
 
         Try
-            Using crObjDirectoryEntry As New DirectoryEntry("LDAP://" & parentPath, Nothing, Nothing, AuthenticationTypes.Secure)
+            Using parentDirectoryEntry As New DirectoryEntry("LDAP://" & parentPath, Nothing, Nothing, AuthenticationTypes.Secure)
                 ' Children.Add only prepares the entry, and the object is written by the
                 ' CommitChanges below. All mandatory attributes therefore go into the same create
                 ' operation.
-                Using updDirectoryEntry As DirectoryEntry = crObjDirectoryEntry.Children.Add(rDN, objectClass)
+                Using updDirectoryEntry As DirectoryEntry = parentDirectoryEntry.Children.Add(rDN, objectClass)
                     For Each curMandatoryAttribute As String In mandatoryAttributes.Keys
                         If curMandatoryAttribute.ToUpper() <> "ADIXMAN" Then
                             updDirectoryEntry.Properties(curMandatoryAttribute).Add(mandatoryAttributes.Item(curMandatoryAttribute))
@@ -1979,15 +1979,15 @@ Public Class ADImport
                             updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & ADix.EscapeDoubleQuote(curDN) & """," & curErrorCode & ",Account successfully enabled."))
                         Catch e As Exception
                             If e.InnerException Is Nothing Then
-                                curOpMode = "Account could not be enabled: " & Regex.Replace(Err.Description, """", "")
+                                enableError = "Account could not be enabled: " & Regex.Replace(Err.Description, """", "")
                             Else
-                                curOpMode = "Account could not be enabled: " & Regex.Replace(e.InnerException.ToString(), """", "")
+                                enableError = "Account could not be enabled: " & Regex.Replace(e.InnerException.ToString(), """", "")
                             End If
 
                             ' A failed enable is a Warning; the object exists and stays created.
                             curErrorCode = "Warning"
                             sequenceID += 1
-                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & ADix.EscapeDoubleQuote(curDN) & """," & curErrorCode & "," & Regex.Replace("""" & curOpMode & """", "\r|\n", "")))
+                            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & ADix.EscapeDoubleQuote(curDN) & """," & curErrorCode & "," & Regex.Replace("""" & enableError & """", "\r|\n", "")))
                         End Try
                     End If
                 End Using
@@ -2026,7 +2026,7 @@ Public Class ADImport
     Public Shared Function DeleteObject(ByVal objectPath As String, ByVal adixDel As String, ByVal transactionID As String, ByVal sequenceID As String) As Array
 
         Dim Result As String = "OK"
-        Dim pathResult As String = "Object state unknown"
+        Dim resultText As String = "Object state unknown"
         Dim curResult() As String
         Dim updateLogEntry As New StringBuilder
 
@@ -2037,13 +2037,13 @@ Public Class ADImport
                     'DELETES THE OBJECT FROM THE DIRECTORY
 
                     Using updDirectoryEntry As New DirectoryEntry(objectPath, Nothing, Nothing, AuthenticationTypes.Secure)
-                        Using crObjDirectoryEntry As New DirectoryEntry(updDirectoryEntry.Parent.Path, Nothing, Nothing, AuthenticationTypes.Secure)
+                        Using parentDirectoryEntry As New DirectoryEntry(updDirectoryEntry.Parent.Path, Nothing, Nothing, AuthenticationTypes.Secure)
                             ' The directory refuses this single-object removal for an object that
                             ' still has children; DELTREE covers that case.
-                            crObjDirectoryEntry.Children.Remove(updDirectoryEntry)
+                            parentDirectoryEntry.Children.Remove(updDirectoryEntry)
                         End Using
                     End Using
-                    pathResult = "Object successfully deleted."
+                    resultText = "Object successfully deleted."
 
                 Case "DELTREE"
                     'DELETES THE TREE FROM THE DIRECTORY
@@ -2051,7 +2051,7 @@ Public Class ADImport
                     Using updDirectoryEntry As New DirectoryEntry(objectPath, Nothing, Nothing, AuthenticationTypes.Secure)
                         updDirectoryEntry.DeleteTree()
                     End Using
-                    pathResult = "Object and child objects successfully deleted."
+                    resultText = "Object and child objects successfully deleted."
 
             End Select
 
@@ -2059,7 +2059,7 @@ Public Class ADImport
             'WRITES THE LOG ENTRY
 
             sequenceID += 1
-            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""ADIXDEL [" & ADix.EscapeDoubleQuote(adixDel) & "]""," & Result & ",""" & pathResult & """"))
+            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""ADIXDEL [" & ADix.EscapeDoubleQuote(adixDel) & "]""," & Result & ",""" & resultText & """"))
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = False
             Result = "Error"
@@ -2096,7 +2096,7 @@ Public Class ADImport
     Public Shared Function SetComputerPrimaryGroup(ByVal computerDN As String, ByVal primaryGroupDN As String, ByVal transactionID As String, ByVal sequenceID As String) As Array
 
         Dim Result As String = "OK"
-        Dim pathResult As String = "Primary group successfully set."
+        Dim resultText As String = "Primary group successfully set."
         Dim updateLogEntry As New StringBuilder
         Dim curResult() As String
         Dim attribMember As String = "Primary Group"
@@ -2156,7 +2156,7 @@ Public Class ADImport
 
             ' The log line names the group DN under the label 'Primary Group'.
             sequenceID += 1
-            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribMember & " [" & ADix.EscapeDoubleQuote(primaryGroupDN) & "]""," & Result & ",""" & pathResult & """"))
+            updateLogEntry.AppendLine((DateTime.Now.ToShortDateString() & " " & DateTime.Now.ToLongTimeString() & "," & transactionID & "," & sequenceID & ",,,,""" & attribMember & " [" & ADix.EscapeDoubleQuote(primaryGroupDN) & "]""," & Result & ",""" & resultText & """"))
 
         Catch e As Exception When ADix.objADixGeneralSettings.ADixStackTrace = False
             Result = "Error"
