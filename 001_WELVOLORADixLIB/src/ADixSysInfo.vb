@@ -24,7 +24,7 @@ Public Class ADixSysInfo
     ''' </summary>
     Public Property OSName() As String
         Get
-            Return _OSName.ToString()
+            Return _OSName
         End Get
         Private Set(ByVal Value As String)
             _OSName = Value
@@ -48,7 +48,7 @@ Public Class ADixSysInfo
 
     Public Property OSLanguage() As String
         Get
-            Return _OSLanguage.ToString()
+            Return _OSLanguage
         End Get
         Private Set(ByVal Value As String)
             _OSLanguage = Value
@@ -57,7 +57,7 @@ Public Class ADixSysInfo
 
     Public Property TotalPhysicalMemory() As String
         Get
-            Return _TotalPhysicalMemory.ToString()
+            Return _TotalPhysicalMemory
         End Get
         Private Set(ByVal Value As String)
             _TotalPhysicalMemory = Value
@@ -66,7 +66,7 @@ Public Class ADixSysInfo
 
     Public Property AvailablePhysicalMemory() As String
         Get
-            Return _AvailablePhysicalMemory.ToString()
+            Return _AvailablePhysicalMemory
         End Get
         Private Set(ByVal Value As String)
             _AvailablePhysicalMemory = Value
