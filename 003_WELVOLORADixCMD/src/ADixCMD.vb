@@ -510,7 +510,7 @@ Module ADixCMD
 
             ParseParameters = 0
             Dim arrOp As Array
-            Dim arrADnOU As Array
+            Dim arrJob As Array
 
             Try
 
@@ -535,27 +535,27 @@ Module ADixCMD
                     ' split second parameter
                     ' check if value of the second item (option) = "-J" (JobID); if not, return 2
                     ' check if second item (value) of second array contains a value; if no, return 2; if yes, set _JobID
-                    arrADnOU = Split(My.Application.CommandLineArgs.Item(1), ":")
-                    If arrADnOU(0).ToString.ToUpper() <> "-J" Then
+                    arrJob = Split(My.Application.CommandLineArgs.Item(1), ":")
+                    If arrJob(0).ToString.ToUpper() <> "-J" Then
                         ParseParameters = 2
                     Else
-                        If arrADnOU(1).ToString.ToUpper <> "" Then
+                        If arrJob(1).ToString.ToUpper <> "" Then
                             Console.ForegroundColor = _ConsoleOKColor
                             ' _JobID is set only when the first argument produced an operation
                             ' type, so "-o" must come first and "-j" second.
                             If _TypeOfOp = "X" Then
-                                _JobID = arrADnOU(1)
+                                _JobID = arrJob(1)
                                 Console.WriteLine("  Type of operation: ADExport")
-                                Console.WriteLine("  Job definition id: " & arrADnOU(1))
+                                Console.WriteLine("  Job definition id: " & arrJob(1))
                                 _EventLogMessage.AppendLine("  Type of operation: ADExport")
-                                _EventLogMessage.AppendLine("  Job definition id:    " & arrADnOU(1))
+                                _EventLogMessage.AppendLine("  Job definition id:    " & arrJob(1))
                             Else
                                 If _TypeOfOp = "I" Then
-                                    _JobID = arrADnOU(1)
+                                    _JobID = arrJob(1)
                                     Console.WriteLine("  Type of operation: ADImport")
-                                    Console.WriteLine("  Job definition id: " & arrADnOU(1))
+                                    Console.WriteLine("  Job definition id: " & arrJob(1))
                                     _EventLogMessage.AppendLine("  Type of operation: ADImport")
-                                    _EventLogMessage.AppendLine("  Job definition id:    " & arrADnOU(1))
+                                    _EventLogMessage.AppendLine("  Job definition id:    " & arrJob(1))
                                 Else
                                     ParseParameters = 2
                                 End If
@@ -836,8 +836,8 @@ Module ADixCMD
                             ' With no results, the array is sized -1, which gives an empty array.
                             Dim arrDNSHostNames(srcDCList.Count - 1) As String
 
-                            For Each Tmp As SearchResult In srcDCList
-                                Using drEntry As DirectoryEntry = Tmp.GetDirectoryEntry
+                            For Each srResult As SearchResult In srcDCList
+                                Using drEntry As DirectoryEntry = srResult.GetDirectoryEntry
                                     drResult = drEntry.Parent
                                 End Using
                                 ' Loads only dNSHostName into the property cache before reading it.
@@ -1250,13 +1250,6 @@ Module ADixCMD
 
         Private Sub ExportThread()
 
-            'Initializing thread local variables
-            Dim numbSlot As LocalDataStoreSlot
-            numbSlot = Thread.AllocateDataSlot
-
-            Dim dataSlot As LocalDataStoreSlot
-            dataSlot = Thread.AllocateDataSlot
-
             ' start export operation
             Do While _ADixExportOp.ObjCounter < _ADixExportOp.ObjPrepared
 
@@ -1278,10 +1271,10 @@ Module ADixCMD
 
                 ' exporting the object
                 If _ADixExportJobDef.IncludeDelObj Then
-                    Dim iPropList As SearchResult = _SRC.Item(Thread.GetData(Thread.GetNamedDataSlot("itemIndex")))
-                    If iPropList.Properties.Contains("isDeleted") Then
-                        If iPropList.Properties("isDeleted").Item(0).ToString.ToUpper = "TRUE" Then
-                            Thread.SetData(Thread.GetNamedDataSlot("itemExportData"), ADExport.ExportData2(iPropList, _ADixExportJobDef))
+                    Dim curSearchResult As SearchResult = _SRC.Item(Thread.GetData(Thread.GetNamedDataSlot("itemIndex")))
+                    If curSearchResult.Properties.Contains("isDeleted") Then
+                        If curSearchResult.Properties("isDeleted").Item(0).ToString.ToUpper = "TRUE" Then
+                            Thread.SetData(Thread.GetNamedDataSlot("itemExportData"), ADExport.ExportData2(curSearchResult, _ADixExportJobDef))
                         Else
                             Thread.SetData(Thread.GetNamedDataSlot("itemExportData"), ADExport.ExportData(_SRC.Item(Thread.GetData(Thread.GetNamedDataSlot("itemIndex"))).Path, _ADixExportJobDef))
                         End If
@@ -2019,13 +2012,6 @@ Module ADixCMD
         ''' </summary>
         Private Sub ImportThread()
 
-            'Initializing thread local variables
-            Dim numbSlot As LocalDataStoreSlot
-            numbSlot = Thread.AllocateDataSlot
-
-            Dim dataSlot As LocalDataStoreSlot
-            dataSlot = Thread.AllocateDataSlot
-
             ' start import operation
             Do While _ADixImportOp.ObjCounter < _ADixImportOp.ObjPrepared
 
@@ -2331,13 +2317,13 @@ Module ADixCMD
                 ' Selects the first matching job in document order, so a duplicate id resolves to
                 ' the earlier one.
                 xpReturn = rootNode.SelectSingleNode(xPath)
-                alReturn.AddRange(New String() {xpReturn.Attributes("name").Value.ToString})
-                For propertyName As Byte = 0 To itemProperties.Count - 1
-                    xpItem = xpReturn.Item(itemProperties.Item(propertyName))
+                alReturn.AddRange(New String() {xpReturn.Attributes("name").Value})
+                For propertyIndex As Byte = 0 To itemProperties.Count - 1
+                    xpItem = xpReturn.Item(itemProperties.Item(propertyIndex))
                     If xpItem Is Nothing Then
                         Throw New Xml.XmlException
                     Else
-                        alReturn.AddRange(New String() {xpItem.InnerText.ToString})
+                        alReturn.AddRange(New String() {xpItem.InnerText})
                     End If
                 Next
                 ' The flag is set only after every property was found.
