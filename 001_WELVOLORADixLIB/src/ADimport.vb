@@ -2204,9 +2204,9 @@ Public Class ADImport
                     rootDseSearcher.ReferralChasing = ReferralChasingOption.None
                     rootDseSearcher.SearchScope = SearchScope.Subtree
                     rootDseSearcher.PropertiesToLoad.AddRange(New String() {""})
-                    Dim rootDseEntry As SearchResult = rootDseSearcher.FindOne()
-                    If Not rootDseEntry Is Nothing Then
-                        retStr = Mid(rootDseEntry.Path, 8)
+                    Dim samSearchResult As SearchResult = rootDseSearcher.FindOne()
+                    If Not samSearchResult Is Nothing Then
+                        retStr = Mid(samSearchResult.Path, 8)
                     End If
                 End Using
             End Using

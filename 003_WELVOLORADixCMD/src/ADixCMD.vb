@@ -1892,13 +1892,13 @@ Module ADixCMD
 
                                 ' initializing local variables
                                 Dim sbImportData As New StringBuilder
-                                Dim arrSyncItems As New ArrayList
+                                Dim arrDelayedItems As New ArrayList
                                 Dim objGuid As Guid
                                 Dim intSubItem As Integer
 
                                 For Each delDataLine As String In _DelayedObjects
                                     ' get line from the delayed list and split fields
-                                    arrSyncItems = ADImport.ParseDatarow(_ADixImportJobDef.ImpDel, _ADixImportJobDef.ImpTextQual, delDataLine)
+                                    arrDelayedItems = ADImport.ParseDatarow(_ADixImportJobDef.ImpDel, _ADixImportJobDef.ImpTextQual, delDataLine)
 
                                     If sbImportData.Length > 0 Then sbImportData.Remove(0, sbImportData.Length)
                                     objGuid = Guid.NewGuid
@@ -1908,9 +1908,9 @@ Module ADixCMD
                                     Try
                                         ' Double quotes are removed from the path so it fits
                                         ' inside the quoted log field.
-                                        sbImportData.AppendLine(DateTime.Now.ToShortDateString & " " & DateTime.Now.ToLongTimeString & "," & objGuid.ToString & "," & intSubItem & ",""" & Text.RegularExpressions.Regex.Replace(arrSyncItems(_ADixImportOp.HPos_Path).ToString, """", "") & """,-,""Importing object..."",,,")
+                                        sbImportData.AppendLine(DateTime.Now.ToShortDateString & " " & DateTime.Now.ToLongTimeString & "," & objGuid.ToString & "," & intSubItem & ",""" & Text.RegularExpressions.Regex.Replace(arrDelayedItems(_ADixImportOp.HPos_Path).ToString, """", "") & """,-,""Importing object..."",,,")
                                         intSubItem += 1
-                                        sbImportData.Append(DateTime.Now.ToShortDateString & " " & DateTime.Now.ToLongTimeString & "," & objGuid.ToString & "," & intSubItem & ",""" & Text.RegularExpressions.Regex.Replace(arrSyncItems(_ADixImportOp.HPos_Path).ToString, """", "") & """,Error,""Object could not be created, because the parent path could not be found. Object will be skipped."",,,")
+                                        sbImportData.Append(DateTime.Now.ToShortDateString & " " & DateTime.Now.ToLongTimeString & "," & objGuid.ToString & "," & intSubItem & ",""" & Text.RegularExpressions.Regex.Replace(arrDelayedItems(_ADixImportOp.HPos_Path).ToString, """", "") & """,Error,""Object could not be created, because the parent path could not be found. Object will be skipped."",,,")
 
                                         ADix.WriteLogEntry(sbImportData.ToString, _swImpLog)
                                         _ADixImportOp.ObjCounter += 1
@@ -1920,7 +1920,7 @@ Module ADixCMD
                                         If Not _Verbose Then
                                             Console.Write(".")
                                         Else
-                                            Console.WriteLine("  Error """ & Text.RegularExpressions.Regex.Replace(arrSyncItems(_ADixImportOp.HPos_Path).ToString, "\r|\n", "") & """ Object could not be created, because the parent path could not be found. Object will be skipped.")
+                                            Console.WriteLine("  Error """ & Text.RegularExpressions.Regex.Replace(arrDelayedItems(_ADixImportOp.HPos_Path).ToString, "\r|\n", "") & """ Object could not be created, because the parent path could not be found. Object will be skipped.")
                                         End If
 
                                         ' check for canceled operation
