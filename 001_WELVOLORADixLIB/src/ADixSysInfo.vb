@@ -101,43 +101,43 @@ Public Class ADixSysInfo
 
         ' Read Operating-System-Language
         Try
-            Dim WMIOperatingSystem2 As New ManagementClass("Win32_OperatingSystem")
-            Dim WMIQueueProductResult2 As ManagementObjectCollection = WMIOperatingSystem2.GetInstances()
-            Dim QueueProduct2 As String = ""
-            For Each Product2 As ManagementObject In WMIQueueProductResult2
+            Dim WMIOperatingSystem As New ManagementClass("Win32_OperatingSystem")
+            Dim WMIQueueProductResult As ManagementObjectCollection = WMIOperatingSystem.GetInstances()
+            Dim QueueProduct As String = ""
+            For Each Product As ManagementObject In WMIQueueProductResult
                 ' WMI returns a numeric language identifier, so this holds digits, not a language
                 ' name.
-                QueueProduct2 = QueueProduct2 & Product2("OSLanguage").ToString() & "; "
+                QueueProduct = QueueProduct & Product("OSLanguage").ToString() & "; "
             Next
-            OSLanguage = Mid(QueueProduct2, 1, Len(QueueProduct2) - 2)
+            OSLanguage = Mid(QueueProduct, 1, Len(QueueProduct) - 2)
         Catch ex As Exception
             OSLanguage = ex.Message
         End Try
 
         ' Read Operating-System-Total-Physical-Memory
         Try
-            Dim WMIOperatingSystem3 As New ManagementClass("Win32_OperatingSystem")
-            Dim WMIQueueProductResult3 As ManagementObjectCollection = WMIOperatingSystem3.GetInstances()
-            Dim QueueProduct3 As String = ""
-            For Each Product3 As ManagementObject In WMIQueueProductResult3
+            Dim WMIOperatingSystem As New ManagementClass("Win32_OperatingSystem")
+            Dim WMIQueueProductResult As ManagementObjectCollection = WMIOperatingSystem.GetInstances()
+            Dim QueueProduct As String = ""
+            For Each Product As ManagementObject In WMIQueueProductResult
                 ' WMI reports this in kilobytes, so 8 GB reads as "8388608". FreePhysicalMemory
                 ' below uses the same unit.
-                QueueProduct3 = QueueProduct3 & Product3("TotalVisibleMemorySize").ToString() & "; "
+                QueueProduct = QueueProduct & Product("TotalVisibleMemorySize").ToString() & "; "
             Next
-            TotalPhysicalMemory = Mid(QueueProduct3, 1, Len(QueueProduct3) - 2)
+            TotalPhysicalMemory = Mid(QueueProduct, 1, Len(QueueProduct) - 2)
         Catch ex As Exception
             TotalPhysicalMemory = ex.Message
         End Try
 
         ' Read Operating-System-Available-Physical-Memory
         Try
-            Dim WMIOperatingSystem4 As New ManagementClass("Win32_OperatingSystem")
-            Dim WMIQueueProductResult4 As ManagementObjectCollection = WMIOperatingSystem4.GetInstances()
-            Dim QueueProduct4 As String = ""
-            For Each Product4 As ManagementObject In WMIQueueProductResult4
-                QueueProduct4 = QueueProduct4 & Product4("FreePhysicalMemory").ToString() & "; "
+            Dim WMIOperatingSystem As New ManagementClass("Win32_OperatingSystem")
+            Dim WMIQueueProductResult As ManagementObjectCollection = WMIOperatingSystem.GetInstances()
+            Dim QueueProduct As String = ""
+            For Each Product As ManagementObject In WMIQueueProductResult
+                QueueProduct = QueueProduct & Product("FreePhysicalMemory").ToString() & "; "
             Next
-            AvailablePhysicalMemory = Mid(QueueProduct4, 1, Len(QueueProduct4) - 2)
+            AvailablePhysicalMemory = Mid(QueueProduct, 1, Len(QueueProduct) - 2)
         Catch ex As Exception
             AvailablePhysicalMemory = ex.Message
         End Try
