@@ -1296,8 +1296,8 @@ Public Class ADImport
                                 Else
                                     ' Works on the ADSI security descriptor and changes the type
                                     ' of existing entries in place; no entry is added.
-                                    Dim lDirectoryEntry As ActiveDs.IADs = CType(curDirectoryEntry.NativeObject, ActiveDs.IADs)
-                                    Dim lSD As ActiveDs.IADsSecurityDescriptor = CType(lDirectoryEntry.Get("ntSecurityDescriptor"), ActiveDs.IADsSecurityDescriptor)
+                                    Dim lADsObject As ActiveDs.IADs = CType(curDirectoryEntry.NativeObject, ActiveDs.IADs)
+                                    Dim lSD As ActiveDs.IADsSecurityDescriptor = CType(lADsObject.Get("ntSecurityDescriptor"), ActiveDs.IADsSecurityDescriptor)
                                     Dim myDacl As ActiveDs.IADsAccessControlList = CType(lSD.DiscretionaryAcl, ActiveDs.IADsAccessControlList)
                                     Dim permSet4everyone As Boolean = False
                                     Dim permSet4self As Boolean = False
@@ -1341,8 +1341,8 @@ Public Class ADImport
                                         Exit Function
 
                                     Else
-                                        lDirectoryEntry.Put("ntSecurityDescriptor", lSD)
-                                        lDirectoryEntry.SetInfo()
+                                        lADsObject.Put("ntSecurityDescriptor", lSD)
+                                        lADsObject.SetInfo()
                                     End If
 
 
